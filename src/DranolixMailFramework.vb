@@ -17,7 +17,7 @@ Public Class DranolixMailFramework
         Try
 
             ' CInt throws on a non-numeric port, and that is caught like a failed send.
-            Dim retorno As String = m.EnviarEmailBasico(byHostAddress, CInt(byHostPort), byUserName, byUserPass, byBody, bySubject, byUserEmail, byTo, byUserEmailDisplay, byUserNameDisplay, byCC, byBcc, byAttachments_separated_by_pipe_or_newline, False, byHtml, True, "")
+            Dim retorno As String = m.EnviarEmailBasico(byHostAddress, CInt(byHostPort), byUserName, byUserPass, byBody, bySubject, byUserEmail, byTo, byUserEmailDisplay, byUserNameDisplay, byCC, byBcc, byAttachments_separated_by_pipe_or_newline, False, byHtml, True)
 
             If retorno <> "OK" Then
                 Throw New InvalidOperationException(retorno)

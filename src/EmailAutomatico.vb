@@ -37,7 +37,7 @@ Partial Public Class EmailAutomatico
     Private fEnviarEmailCE As Integer
     Private fTextoEmailCE As String
     Private fEmailCEEmTeste As Integer
-    Private fNFSe As NFSeNacional
+    Private fNFE As NFE
     Private fHorarioMaximoParaEnviarEmail As Integer
 
     ''' <summary>
