@@ -71,7 +71,7 @@ Public Class DranolixMailFramework
             name = name.Remove(0, 1)
             Dim FrameworkVersion As Double = Convert.ToDouble(name, Globalization.CultureInfo.InvariantCulture)
             Dim SP As Int32 = Convert.ToInt32(Key.OpenSubKey(parametros(parametros.Length - 1)).GetValue("SP", 0))
-            Return FrameworkVersion.ToString() & "." & SP.ToString()
+            Return FrameworkVersion.ToString(Globalization.CultureInfo.InvariantCulture) & "." & SP.ToString()
         Else
             Return nFramework
 
