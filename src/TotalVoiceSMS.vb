@@ -172,7 +172,7 @@ Public Class TotalVoiceSMS
         End If
     End Sub
     Private Function PostSMS(byToken As String, byNumeroDestino As String, byMensagem As String, Optional ByRef byMensagemErro As String = "") As Boolean
-        Dim siteUrl As String = "https://api.totalvoice.com.br/sms"
+        Dim siteUrl As String = fCommander.ValNull(fCommander.BuscaEntradaPadrao("TotalVoiceSMS_Url", db), "https://api.totalvoice.com.br/sms")
         Dim client As New WebClient()
         Dim param As New Collections.Specialized.NameValueCollection()
 
