@@ -10,6 +10,7 @@ Imports System.Threading
 ''' </summary>
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)>
 Public Class Connection
+    Implements ConnectionX
 
     Private _NetConnection As New SqlConnection , _
             _Command As SqlCommand , _
@@ -60,7 +61,7 @@ Public Class Connection
         End Set
     End Property
 
-    Public Property NetTransaction() As SqlTransaction
+    Public Property NetTransaction() As SqlTransaction Implements ConnectionX.NetTransaction
         Get
             NetTransaction = _Transaction
         End Get
@@ -69,7 +70,7 @@ Public Class Connection
         End Set
     End Property
 
-    Public Property NetConnection() As SqlConnection
+    Public Property NetConnection() As SqlConnection Implements ConnectionX.NetConnection
         Get
             NetConnection = _NetConnection
         End Get
@@ -78,7 +79,7 @@ Public Class Connection
         End Set
     End Property
 
-    Public Property Server() As String
+    Public Property Server() As String Implements ConnectionX.Server
         Get
             Server = _Server
         End Get
@@ -91,7 +92,7 @@ Public Class Connection
     End Property
 
 
-    Public Property uid() As String
+    Public Property uid() As String Implements ConnectionX.uid
         Get
             uid = _uid
         End Get
@@ -102,7 +103,7 @@ Public Class Connection
     End Property
 
 
-    Public Property pwd() As String
+    Public Property pwd() As String Implements ConnectionX.pwd
         Get
             pwd = _pwd
         End Get
@@ -113,7 +114,7 @@ Public Class Connection
     End Property
 
 
-    Public Property ConnectionTimeout() As Long
+    Public Property ConnectionTimeout() As Long Implements ConnectionX.ConnectionTimeout
         Get
             ConnectionTimeout = _ConnectionTimeout
         End Get
@@ -124,7 +125,7 @@ Public Class Connection
     End Property
 
 
-    Public Property Database() As String
+    Public Property Database() As String Implements ConnectionX.Database
         Get
             Database = _Database
         End Get
@@ -169,7 +170,7 @@ Public Class Connection
 
     End Sub
 
-    Public Property ConnectionString() As String
+    Public Property ConnectionString() As String Implements ConnectionX.ConnectionString
         Get
             ConnectionString = _ConnectionString
         End Get
@@ -179,7 +180,7 @@ Public Class Connection
         End Set
     End Property
 
-    Public Property NetConnectionString() As String
+    Public Property NetConnectionString() As String Implements ConnectionX.NetConnectionString
         Get
             NetConnectionString = _NetConnectionString
         End Get
@@ -251,7 +252,7 @@ Public Class Connection
     ''' Reports the live connection state rather than _State. Any error while reading it counts as
     ''' closed.
     ''' </summary>
-    Public ReadOnly Property State() As Byte
+    Public ReadOnly Property State() As Byte Implements ConnectionX.State
         Get
             Try
                 If _NetConnection.State = ConnectionState.Open Then
@@ -272,7 +273,7 @@ Public Class Connection
 
     Public Sub Open(Optional ByVal byContador As Int16 = 0, _
                     Optional ByVal byTeste As Boolean = False, _
-                    Optional ByVal byPooling As Boolean = False)
+                    Optional ByVal byPooling As Boolean = False) Implements ConnectionX.Open
         ' An empty string only shows a message box, and opening still goes ahead.
         If _NetConnectionString = "" Then MsgBox("Conection string vazio para comando: open")
         ' Closing first lets Open be called again on an open instance. The flags are stored before
@@ -350,12 +351,12 @@ Public Class Connection
         End Sub
 
     End Class
-    Public Sub Close()
+    Public Sub Close() Implements ConnectionX.Close
         _NetConnection.Close()
         _State = 0
     End Sub
 
-    Public Sub Execute(ByVal Source As String)
+    Public Sub Execute(ByVal Source As String) Implements ConnectionX.Execute
         If _NetConnectionString = "" Then MsgBox("Conection string vazio para comando: " & Source)
         ' The current transaction, or none, is attached on every call. A command timeout of zero
         ' means no time limit.
@@ -425,11 +426,11 @@ Public Class Connection
     ''' Execute attaches this transaction to later commands. CommitTrans needs a prior BeginTrans,
     ''' because _Transaction is Nothing until then.
     ''' </summary>
-    Public Sub BeginTrans()
+    Public Sub BeginTrans() Implements ConnectionX.BeginTrans
         _Transaction = _NetConnection.BeginTransaction()
     End Sub
 
-    Public Sub CommitTrans()
+    Public Sub CommitTrans() Implements ConnectionX.CommitTrans
         _Transaction.Commit()
     End Sub
 

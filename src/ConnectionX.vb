@@ -17,9 +17,9 @@ Public Interface ConnectionX
 
     ''' <summary>
     ''' Every argument is optional: byContador defaults to 0, byTeste to False and byPooling to
-    ''' True.
+    ''' False.
     ''' </summary>
-    Sub Open(Optional ByVal byContador As Short = 0, Optional ByVal byTeste As Boolean = False, Optional ByVal byPooling As Boolean = True)
+    Sub Open(Optional ByVal byContador As Short = 0, Optional ByVal byTeste As Boolean = False, Optional ByVal byPooling As Boolean = False)
     Sub Close()
     Sub Execute(ByVal Source As String)
     Sub BeginTrans()
