@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts what the program and the tests talk to: PostgreSQL (a fresh database dranolix), the
-# SQL Server replacement on 127.0.0.1:1433 with the schema applied through it, and the SMS API
-# replacement. "servers.sh stop" ends what it started. Run after a build.
+# SQL Server replacement on 127.0.0.1:1433 with the schema (and the script named by EXEMPLO)
+# applied through it, and the SMS API replacement. "servers.sh stop" ends what it started. Run after a build.
 set -e
 cd "$(dirname "$0")/.."
 RUN=${RUN_DIR:-$PWD/.run}
@@ -33,7 +33,7 @@ DROP DATABASE IF EXISTS dranolix WITH (FORCE);
 CREATE DATABASE dranolix OWNER dranolix;
 SQL
 
-dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port 1433 --schema src/sql/Schema.sql \
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port 1433 --schema src/sql/Schema.sql ${EXEMPLO:+--schema "$EXEMPLO"} \
   --user dranolix --password dranolix > "$RUN/sqlserver.log" 2>&1 &
 echo $! > "$RUN/sqlserver.pid"
 espera 1433
