@@ -38,6 +38,7 @@ dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port 1433 --schema src/
 echo $! > "$RUN/sqlserver.pid"
 espera 1433
 
+rm -f "$RUN/sms.txt"
 dotnet stubs/TotalVoice/bin/Debug/net10.0/TotalVoice.dll --port "$TOTALVOICE_PORT" --token "$TOTALVOICE_TOKEN" \
   --file "$RUN/sms.txt" > "$RUN/totalvoice.log" 2>&1 &
 echo $! > "$RUN/totalvoice.pid"

@@ -22,3 +22,5 @@ INSERT INTO DIVERSOS..FidelizacaoPontos (Controle, Forcli, FilialInclusao, Data,
 GO
 INSERT INTO GERAL..ConfigRelatorio (Chave, Dado) VALUES ('TotalVoiceSMS_Token', 'token-exemplo')
 GO
+INSERT INTO GERAL..EntradaPadrao (Entrada, Valor) VALUES ('TotalVoiceSMS_Url', 'http://127.0.0.1:8085/sms')
+GO
