@@ -25,7 +25,9 @@ Namespace Interop
                 Dim corpo As New BodyBuilder()
                 If html Then corpo.HtmlBody = texto Else corpo.TextBody = texto
                 For Each arquivo As String In Split(Replace(anexos & "", vbCrLf, "|"), "|")
-                    If Trim(arquivo) <> "" Then corpo.Attachments.Add(Trim(arquivo))
+                    arquivo = Trim(arquivo)
+                    ' The paths are Windows paths: the name is what follows the last separator.
+                    If arquivo <> "" Then corpo.Attachments.Add(Mid(arquivo, InStrRev(Replace(arquivo, "", "/"), "/") + 1), System.IO.File.ReadAllBytes(arquivo))
                 Next
                 msg.Body = corpo.ToMessageBody()
 

@@ -37,6 +37,9 @@ Public Class Session
             Try
                 Run("SET TimeZone = '" & TimeZoneInfo.Local.Id.Replace("'", "''") & "'")
             Catch ex As PostgresException
+                ' A zone PostgreSQL doesn't know by that name: its offset now.
+                Dim offset = TimeZoneInfo.Local.GetUtcOffset(DateTime.Now)
+                Run("SET TIME ZONE INTERVAL '" & If(offset < TimeSpan.Zero, "-", "+") & offset.Duration().ToString("hh\:mm") & "' HOUR TO MINUTE")
             End Try
             Using cmd As New NpgsqlCommand("SELECT d.description FROM pg_description d JOIN pg_attribute a ON a.attrelid = d.objoid AND a.attnum = d.objsubid WHERE d.classoid = 'pg_class'::regclass AND d.objsubid > 0", _connection)
                 Using rd = cmd.ExecuteReader()

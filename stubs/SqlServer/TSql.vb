@@ -6,7 +6,7 @@ Friend Module TSql
     Private Const LitOpen As Char = ChrW(&HE000), LitClose As Char = ChrW(&HE001)
     Private Const Opts As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
     Private ReadOnly Lit As String = LitOpen & "\d+" & LitClose
-    Friend Const SetupVersion = "T-SQL stand-in 1"
+    Friend Const SetupVersion = "T-SQL stand-in 2"
 
     ''' <summary>A batch with its string literals set aside as placeholders, so that rewriting never
     ''' touches them.</summary>
@@ -423,8 +423,8 @@ Friend Module TSql
     End Function
 
     ''' <summary>The helper schema: T-SQL's functions, + on strings and on a datetime and days, a
-    ''' number or datetime compared with a string (the string converted, as SQL Server does), and
-    ''' the case-insensitive collation of text columns.</summary>
+    ''' number, datetime or uniqueidentifier compared with a string (the string converted, as SQL
+    ''' Server does), and the case-insensitive collation of text columns.</summary>
     Friend Function SetupCommands() As List(Of String)
         Dim c As New List(Of String) From {
             "CREATE SCHEMA IF NOT EXISTS tsql",
@@ -470,8 +470,8 @@ Friend Module TSql
         AddOperator(c, "+", "text", "text", "tsql.textadd")
         AddOperator(c, "+", "timestamp", "integer", "tsql.dayadd")
         AddOperator(c, "-", "timestamp", "integer", "tsql.daysub")
-        For Each t In {"integer", "bigint", "double precision", "numeric", "timestamp"}
-            Dim k = t.Split(" "c)(0), conv = If(t = "timestamp", "{0}::timestamp", "tsql.num({0})")
+        For Each t In {"integer", "bigint", "double precision", "numeric", "timestamp", "uuid"}
+            Dim k = t.Split(" "c)(0), conv = If(t = "timestamp" OrElse t = "uuid", "{0}::" & t, "tsql.num({0})")
             For Each op In {"=", "<>", "<", ">", "<=", ">="}
                 Dim f = "tsql.cmp_" & k & "_" & Array.IndexOf({"=", "<>", "<", ">", "<=", ">="}, op)
                 c.Add("CREATE OR REPLACE FUNCTION " & f & "(a " & t & ", b text) RETURNS boolean LANGUAGE sql STABLE AS $$ SELECT a " & op & " " & String.Format(conv, "b") & " $$")
