@@ -25,14 +25,10 @@ Public Class Commander
 
     ''' <summary>
     ''' The value when it holds one; the default for Nothing, DBNull or "". A default of "**"
-    ''' gives 0.
+    ''' gives 0: the rule of the ValNull that EmailAutomatico.6 calls bare.
     ''' </summary>
     Public Function ValNull(ByVal byValor As Object, ByVal byPadrao As Object) As Object
-        If byValor Is Nothing OrElse IsDBNull(byValor) OrElse CStr(byValor) = "" Then
-            If TypeOf byPadrao Is String AndAlso byPadrao = "**" Then Return 0
-            Return byPadrao
-        End If
-        Return byValor
+        Return DranolixHelpers.ValNull(byValor, byPadrao)
     End Function
 
     Public Function BuscaEntradaPadrao(ByVal byEntrada As String, ByVal byDB As Connection) As String
