@@ -232,7 +232,7 @@ Partial Public Class EmailAutomatico
                         ' carrying any failure.
                         GravaHistoricoContato(tblEmailUnificado("ControleParcela"), tblEmailUnificadoCab("Codigo"), mCorpo, msgErro)
 
-                        tblPara.Add("Controle", Nothing, PlugIn.Recordset.TP.Decimal_0)
+                        tblPara.Add("", Nothing, PlugIn.Recordset.TP.Decimal_0)
                         tblPara.Add("TabelaOrigem", "TituloParcelas", PlugIn.Recordset.TP.Texto_2)
                         tblPara.Add("ChaveOrigem", tblEmailUnificado("ControleParcela"), PlugIn.Recordset.TP.Decimal_0)
                         ' Uses the row's own address, without any copy address appended to the
@@ -306,7 +306,7 @@ Partial Public Class EmailAutomatico
                     ' log row.
                     tblEmailUnificado.MoveFirst()
                     While Not tblEmailUnificado.EOF
-                        tblPara.Add("Controle", Nothing, PlugIn.Recordset.TP.Decimal_0)
+                        tblPara.Add("", Nothing, PlugIn.Recordset.TP.Decimal_0)
                         tblPara.Add("TabelaOrigem", "TituloParcelas", PlugIn.Recordset.TP.Texto_2)
                         tblPara.Add("ChaveOrigem", tblEmailUnificado("ControleParcela"), PlugIn.Recordset.TP.Decimal_0)
                         tblPara.Add("Email", Left(tblEmailUnificado("EmailEnvio"), 100), PlugIn.Recordset.TP.Texto_2)

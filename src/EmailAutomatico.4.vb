@@ -260,7 +260,7 @@ Partial Public Class EmailAutomatico
                         If rsArquivoTeste.EOF Then
                             vSql = "SELECT ImagemBase64, 0 ModoNovo"
                             vSql = vSql & " FROM MovimentoComprovanteEntrega"
-                            vSql = vSql & " WHERE Guid = '" & Replace(rsConhecimentos("GUID") & "", "'", "''") & "'"
+                            vSql = vSql & " WHERE Guid = '" & Replace(rsConhecimentos("GUID").ToString, "'", "''") & "'"
                             rsArquivoTeste.Open(vSql, db, True, 0, 10, 0, "")
                         End If
                         Do While rsArquivoTeste.EOF = False

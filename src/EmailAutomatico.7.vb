@@ -137,10 +137,10 @@ Partial Public Class EmailAutomatico
             ' A row with ControleEmailConta 0 is left untouched and stays at EmailEnviado = 0.
             If byControleEmailConta <> 0 Then
 
-                If byAmbiente = 1 And byEmailEnvio = "" Then
+                If byAmbiente = 1 And byEmailAutorizado = "" Then
                     rsEmailContato.Add("", Nothing, Recordset.TP.Decimal_0)
                     rsEmailContato.Add("EmailEnviado", 2, Recordset.TP.Inteiro_1)
-                    rsEmailContato.Add("EmailHistorico", Left("E-mail não encontrado para nota [" & byRSMovimentoMDFe("Nota") & "], chave [" & byRSMovimentoMDFe("Chave") & "]. " & "Controle: " & byControleEmailConta, 4000), Recordset.TP.Texto_2)
+                    rsEmailContato.Add("EmailHistorico", Left("E-mail não encontrado para nota [" & byRSMovimentoMDFe("MDFe") & "], chave [" & byRSMovimentoMDFe("Chave") & "]. " & "Controle: " & byControleEmailConta, 4000), Recordset.TP.Texto_2)
                     fCommander.AtribuirDataOperador(rsEmailContato)
                     db.Execute("UPDATE GERAL.DBO.MovimentoMDFE " & rsEmailContato.Update(False) & " WHERE MovimentoMDFE.Controle = " & byRSMovimentoMDFe("Controle"))
                 Else

@@ -27,7 +27,7 @@ Namespace Interop
                 For Each arquivo As String In Split(Replace(anexos & "", vbCrLf, "|"), "|")
                     arquivo = Trim(arquivo)
                     ' The paths are Windows paths: the name is what follows the last separator.
-                    If arquivo <> "" Then corpo.Attachments.Add(Mid(arquivo, InStrRev(Replace(arquivo, "", "/"), "/") + 1), System.IO.File.ReadAllBytes(arquivo))
+                    If arquivo <> "" Then corpo.Attachments.Add(Mid(arquivo, InStrRev(Replace(arquivo, "\", "/"), "/") + 1), System.IO.File.ReadAllBytes(arquivo))
                 Next
                 msg.Body = corpo.ToMessageBody()
 
