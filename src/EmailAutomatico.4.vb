@@ -198,6 +198,7 @@ Partial Public Class EmailAutomatico
                             vTextoHTML = Replace(vTextoHTML, "{TipoEntrega}", "ao insucesso de entrega", 1, -1, vbTextCompare)
                             vTextoHTML = Replace(vTextoHTML, "{ModeloAbrevSemRegistro}", "NF-e", 1, -1, vbTextCompare)
                             vTextoHTML = Replace(vTextoHTML, "{ModeloAbrevRegistro}", "da NF-e", 1, -1, vbTextCompare)
+                            vTextoHTML = Replace(vTextoHTML, "{LinkConsulta}", "http://www.nfe.fazenda.gov.br/portal/consultaRecaptcha.aspx?tipoConsulta=completa&tipoConteudo=XbSeqxE8pl8=", 1, -1, vbTextCompare)
                         Case "NFCe"
                             vTextoHTML = Replace(fTextoEmailCE, "{ModeloExRegistro}", "da Nota Fiscal de Consumidor Eletrônica", 1, -1, vbTextCompare)
                             vTextoHTML = Replace(vTextoHTML, "{ModeloAbrevSemRegistro}", "NFC-e", 1, -1, vbTextCompare)

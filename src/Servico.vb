@@ -9,6 +9,7 @@ Module Servico
         db.NetConnectionString = args(0)
         db.Open()
         Dim nCommander As New Commander
+        System.IO.Directory.CreateDirectory(nCommander.Caminho & "log")
         Dim nEmailAutomatico As New EmailAutomatico(db, nCommander)
         Dim nTotalVoiceSMS As New TotalVoiceSMS(db, nCommander)
         ' Seconds between passes: the second argument, or 60.

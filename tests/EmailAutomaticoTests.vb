@@ -229,6 +229,12 @@ Public Class EmailAutomaticoTests
         Assert.Equal({30, 40, 41, 42, 43}.Select(Function(c, i) c & "|00000000-0000-0000-0000-00000000000" & (i + 1) & "|maria@cliente.com.br|Envio do Comprovante de Entrega|GeracaoComprovanteEntrega|"),
                      Linhas(db, "SELECT ChaveOrigem, ChaveOrigemGuid, Email, Texto, OrigemEnvio, Erro FROM GERAL..EmailEnviado ORDER BY ChaveOrigem"))
         Assert.Empty(Processar(db))
+        ' The default text: a failed delivery's mail leaves no placeholder and links to the NF-e portal.
+        db.Execute("UPDATE CRP0001..Filial SET HtmlEmailPersonalizadoCE = NULL")
+        db.Execute(entrega(3, "NFeInsu", "2, 3, NULL").Replace("00000000003", "00000000006"))
+        Dim insu = Corpo(Assert.Single(Processar(db)))
+        Assert.DoesNotMatch("\{\w+\}", insu)
+        Assert.Contains("<a href=""http://www.nfe.fazenda.gov.br/portal/", insu)
     End Sub
 
     <Fact>
@@ -292,6 +298,20 @@ Public Class EmailAutomaticoTests
         Assert.Matches("^Automático - Data/Hora Envio: .+ Email: frete@transportadora.com.br", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe")))
         Assert.Equal(fPasta & "\Repositorio\", New Commander().BuscaEntradaPadrao("XMLRepositorio1", db))
         Assert.Empty(Processar(db))
+    End Sub
+
+    <Fact>
+    Public Sub NFeOfACustomerWithoutAddressFailsAloneAndTheNextIsSent()
+        Dim db = Preparar(fSmtp.Porta)
+        db.Execute("UPDATE GERAL..Forcli SET EmailNFE = 'maria@cliente.com.br'")
+        db.Execute("INSERT INTO GERAL..Forcli (Codigo, Nome, RazaoSocial, Documento) VALUES (2, 'João Souza', 'João Souza', '987.654.321-00')")
+        For Each nota In {(51, 2), (52, 1)}
+            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota.Item1 & ", 1, 1, 55, " & nota.Item1 & ", 1, '" & Chave("55", nota.Item1) & "', GETDATE(), 3, 3, 0, 5)")
+            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (" & nota.Item1 & ", 1, " & nota.Item2 & ", " & nota.Item1 & ")")
+        Next
+        Conferir(Assert.Single(Processar(db)), "Arquivo XML e PDF, referente a NF-e 52, Série 1", "maria@cliente.com.br")
+        Assert.Equal({"51|2", "52|1"}, Linhas(db, "SELECT Controle, EmailEnviado FROM GERAL..MovimentoNFe ORDER BY Controle"))
+        Assert.StartsWith("E-mail não encontrado para nota [51]", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe WHERE Controle = 51")))
     End Sub
 
     <Fact>

@@ -68,7 +68,7 @@ CREATE TABLE Forcli (
     Documento varchar(20) NOT NULL DEFAULT '',
     DataNasc datetime NULL,
     Email varchar(100) NULL,
-    EmailNFE varchar(500) NULL
+    EmailNFE varchar(500) NOT NULL DEFAULT ''
 )
 GO
 -- A customer's e-mail addresses; Tipo is 'Financeiro', 'Comercial', 'NF-e' or another text
@@ -394,7 +394,7 @@ GO
 -- Stored PDFs (slips by MovtoBanco.Codigo, NFS-e by MovimentoNFe.Controle), read back as text
 CREATE TABLE PDF (
     ControleOrigem float NOT NULL,
-    Arquivo varchar(max) NULL
+    Arquivo varchar(max) NOT NULL DEFAULT ''
 )
 GO
 
