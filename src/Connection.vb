@@ -316,6 +316,7 @@ Public Class Connection
     Private Class QuickOpen
         Private sw As New Stopwatch
         Private connectSuccess As Boolean = False
+        Private connectError As Exception
         Private conn As SqlConnection
         Public Sub Open(ByVal byConn As SqlConnection, timeout As Integer)
             ' prepare a background thread to open the connection
@@ -332,11 +333,11 @@ Public Class Connection
             End While
 
             ' Any failure, not only a timeout, leaves connectSuccess False and raises the same
-            ' timeout message. A timeout of 0 skips the wait, so the call throws unless the worker
-            ' has already succeeded. After a timeout the worker may still finish opening the
-            ' connection.
+            ' timeout message, with the failure, if any, as its inner exception. A timeout of 0
+            ' skips the wait, so the call throws unless the worker has already succeeded. After a
+            ' timeout the worker may still finish opening the connection.
             If connectSuccess = False Then
-                Throw New System.Exception("Tempo para conexão exedido.")
+                Throw New System.Exception("Tempo para conexão exedido.", connectError)
             End If
 
         End Sub
@@ -347,6 +348,7 @@ Public Class Connection
                 conn.Open()
                 connectSuccess = True
             Catch ex As Exception
+                connectError = ex
             End Try
         End Sub
 

@@ -10,7 +10,7 @@ Public Class Recordset
     Private _X As Long = 0
     Private _ActiveConnection As Connection
     Private _Connection As Boolean = False
-    Private x As Integer
+    Private x As Integer = -1
     Private Campo() As String
     Private Value() As String
 
@@ -221,7 +221,7 @@ Public Class Recordset
 
         Me.Close()
 
-        _Array = System.Text.ASCIIEncoding.Default.GetBytes(compressString)
+        _Array = System.Text.Encoding.GetEncoding(1252).GetBytes(compressString)
         Using ms = New System.IO.MemoryStream(_Array)
             Using gZip = New System.IO.Compression.GZipStream(ms, System.IO.Compression.CompressionMode.Decompress, True)
                 Me._Tabela.ReadXml(gZip)
@@ -258,7 +258,7 @@ Public Class Recordset
             Buffer = ms.ToArray
         End Using
 
-        ret = System.Text.ASCIIEncoding.Default.GetString(Buffer)
+        ret = System.Text.Encoding.GetEncoding(1252).GetString(Buffer)
         Return ret
 
     End Function
@@ -602,12 +602,13 @@ Public Class Recordset
                 Do
                     If InStr(fim + 1, Source, "FROM", CompareMethod.Text) > fim Then
                         fim = InStr(fim + 1, Source, "FROM", CompareMethod.Text)
+                        If Len(Left(Source, fim)) - Len(Replace(Left(Source, fim), "(", "")) = Len(Left(Source, fim)) - Len(Replace(Left(Source, fim), ")", "")) Then Exit Do
                     Else
                         Exit Do
                     End If
                 Loop
                 sqlCount = "select count(0) " & Mid(Source, fim)
-                ini = InStr(sqlCount, "ORDER BY", CompareMethod.Text)
+                ini = InStrRev(sqlCount, "ORDER BY", , CompareMethod.Text)
                 If ini > 1 Then
                     sqlCount = Mid(sqlCount, 1, ini - 1)
                 End If
@@ -629,6 +630,7 @@ Public Class Recordset
                 End If
             Else
                 adpt = New SqlDataAdapter(sqlCount, ActiveConnection.NetConnection)
+                adpt.SelectCommand.Transaction = ActiveConnection.NetTransaction
                 adpt.SelectCommand.CommandTimeout = 0
 
                 adpt.Fill(Conta)
@@ -725,7 +727,9 @@ Public Class Recordset
                     Case "System.String"
                         Add("[" & _Row.Table.Columns(X).ColumnName & "]", _Row(X), TP.Texto_2)
                     Case "System.Guid"
-                        Add("[" & _Row.Table.Columns(X).ColumnName & "]", _Row(X).ToString, TP.Texto_2)
+                        Add("[" & _Row.Table.Columns(X).ColumnName & "]", If(IsDBNull(_Row(X)), _Row(X), _Row(X).ToString), TP.Texto_2)
+                    Case "System.Byte[]"
+                        Add("[" & _Row.Table.Columns(X).ColumnName & "]", If(IsDBNull(_Row(X)), "null", "0x" & BitConverter.ToString(_Row(X)).Replace("-", "")), TP.Outro_4)
                     Case "System.Object"
                         Add("[" & _Row.Table.Columns(X).ColumnName & "]", _Row(X), TP.Texto_2)
                     Case Else

@@ -10,7 +10,7 @@ Public Class DataClassesTests
             db.Execute("DROP TABLE TesteDados")
         Catch ex As Exception
         End Try
-        db.Execute("CREATE TABLE TesteDados (Codigo INT NOT NULL PRIMARY KEY, Nome VARCHAR(50) NULL, Valor MONEY NULL, Data DATETIME NULL)")
+        db.Execute("CREATE TABLE TesteDados (Codigo INT NOT NULL PRIMARY KEY, Nome VARCHAR(50) NULL, Valor MONEY NULL, Data DATETIME NULL, Chave UNIQUEIDENTIFIER NULL, Foto VARBINARY(MAX) NULL)")
         For i = 1 To 5
             db.Execute("INSERT INTO TesteDados (Codigo, Nome, Valor, Data) VALUES (" & i & ", 'Nome " & i & "', " & i & ".5, '2026/12/0" & i & " 10:00:00')")
         Next
@@ -126,6 +126,13 @@ Public Class DataClassesTests
         rs.Open("SELECT Codigo FROM TesteDados ORDER BY Codigo", db, False, 3, 2, total, "SELECT 9")
         Assert.Equal(9L, total)
         Assert.Equal(5, rs("Codigo"))
+        ' Inside a transaction, with a subquery after the main FROM: the count runs in the
+        ' transaction and counts the main query's rows.
+        db.BeginTrans()
+        rs.Open("SELECT Codigo FROM TesteDados WHERE Codigo IN (SELECT Codigo FROM TesteDados WHERE Valor > 2) ORDER BY Codigo", db, True, 1, 2, total)
+        db.CommitTrans()
+        Assert.Equal(4L, total)
+        Assert.Equal(2, rs("Codigo"))
     End Sub
 
     <Fact>
@@ -137,10 +144,14 @@ Public Class DataClassesTests
         rs("Nome") = "Novo"
         rs("Valor") = 2.25
         rs("Data") = New Date(2026, 12, 6)
+        rs("Foto") = New Byte() {1, 254}
+        ' Chave, a uniqueidentifier, stays null.
         rs.EndAdd()
         db.Execute("INSERT INTO TesteDados " & rs.Insert())
         Assert.Equal("Novo", Valor(db, "SELECT Nome FROM TesteDados WHERE Codigo = 6"))
         Assert.Equal(2.25D, CDec(Valor(db, "SELECT Valor FROM TesteDados WHERE Codigo = 6")))
+        Assert.Equal(New Byte() {1, 254}, Valor(db, "SELECT Foto FROM TesteDados WHERE Codigo = 6"))
+        Assert.True(IsDBNull(Valor(db, "SELECT Chave FROM TesteDados WHERE Codigo = 6")))
     End Sub
 
 End Class

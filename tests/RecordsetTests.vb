@@ -29,6 +29,10 @@ Public Class RecordsetTests
         rs.Add("b", "y", Recordset.TP.Texto_2)
         Assert.Equal(" set A = 1,[a] = 2,b = 'y' ", rs.Update(True))
         Assert.Equal(" set A = 1,B = 'x',[a] = 2,b = 'y' ", rs.Update())
+        ' A new object takes its first field without a Clear.
+        rs = New Recordset
+        rs.Add("A", 1, Recordset.TP.Inteiro_1)
+        Assert.Equal("(A) values (1)", rs.Insert())
     End Sub
 
     Private Function Tabela() As Recordset

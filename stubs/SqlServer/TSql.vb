@@ -111,6 +111,8 @@ Friend Module TSql
     ''' <summary>A general statement (SELECT, INSERT, UPDATE, DELETE, DROP ...) in PostgreSQL, still
     ''' masked and with its @variables.</summary>
     Friend Function Translate(code As String, m As Masked) As String
+        ' Binary literals (0x0102) as bytea.
+        code = Regex.Replace(code, "(?<![\w.$])0x([0-9A-Fa-f]*)(?!\w)", Function(x) "decode(" & m.Add(x.Groups(1).Value) & ", " & m.Add("hex") & ")")
         ' T-SQL ends a number at a letter ("= 3AND"); PostgreSQL wants a space there.
         code = Regex.Replace(code, "(?<![\w.$])(\d+(?:\.\d+)?)(?=[A-Za-z_])(?![eExX])", "$1 ")
         Dim s = Level(Names(code), m)
