@@ -152,7 +152,7 @@ Public Class DranolixMailFramework
             MailInstance.Body = byBody 'Mensagem
 
             'Tratamento de anexos
-            Dim AttachmentsList() As String = Split(byAttachments_separated_by_pipe_or_newline, vbCrLf)
+            Dim AttachmentsList() As String = Split(Replace(byAttachments_separated_by_pipe_or_newline, "|", vbCrLf), vbCrLf)
             For i As Integer = 0 To UBound(AttachmentsList)
                 If Trim$(AttachmentsList(i)) <> "" Then
                     AttachmentsObjs = New System.Net.Mail.Attachment(AttachmentsList(i))
