@@ -261,7 +261,7 @@ Partial Public Class EmailAutomatico
                     ' values such as the comment are converted too.
                     fTexto = Replace(fTexto, vbCrLf, "<br>", compare:=CompareMethod.Text)
 
-                    If fEnviarEmailParaOEmitente = 1 Or byMeEnviarUmaCopia = 1 Then
+                    If (fEnviarEmailParaOEmitente = 1 Or byMeEnviarUmaCopia = 1) And InStr(rsTitulosEnviar("EmailEnvio"), "; " & byEmail) = 0 Then
                         rsTitulosEnviar("EmailEnvio") = rsTitulosEnviar("EmailEnvio") & "; " & byEmail
                     End If
 

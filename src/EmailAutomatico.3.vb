@@ -214,7 +214,7 @@ Partial Public Class EmailAutomatico
                     mCorpo = Replace(mCorpo, vbNewLine, "<br>", 1, -1, vbTextCompare)
 
                     'Se o sistema estiver configurado para enviar para email copia
-                    If fEnviarEmailParaOEmitente = 1 Or byMeEnviarUmaCopia = 1 Then
+                    If (fEnviarEmailParaOEmitente = 1 Or byMeEnviarUmaCopia = 1) And InStr(tblEmailUnificadoCab("EmailEnvio"), "; " & byEmail) = 0 Then
                         'Adicionando email do próprio emitente: byEmail
                         tblEmailUnificadoCab("EmailEnvio") = tblEmailUnificadoCab("EmailEnvio") & "; " & byEmail
                     End If

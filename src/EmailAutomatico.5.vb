@@ -70,7 +70,7 @@ Partial Public Class EmailAutomatico
 
                 If fEnviarEmailParaOEmitente = 1 Then
                     ' The stored Email value below also carries the issuer address.
-                    RsMovtoBanco("EmailEnvio") = RsMovtoBanco("EmailEnvio") & byEmail
+                    RsMovtoBanco("EmailEnvio") = RsMovtoBanco("EmailEnvio") & "; " & byEmail
                 End If
 
                 If fEmalAutomaticoEmTeste = 0 Then

@@ -130,6 +130,7 @@ Partial Public Class EmailAutomatico
         ' Slip and invoice files sit in subfolders of it.
         SmtpDocumentoPath = fRepositorio & fCommander.SoNumeros(Rst1("FilialDocumento"), "") & "\" & Format(Rst1("DataNFE"), "yyyy-MM")
         SmtpAnexo = ""
+        Rst2 = New Recordset
         ' Slips are attached only for invoices that are not cancelled, whose payment condition
         ' prints a slip, and only when NFEImpressaoEnviarNotaSemBoleto is 0.
         If ValNull(Rst1("ImpBoleto"), "**") = 1 And Rst1("ProtocoloCancelar") = 0 And EnviarBoletoSemNota = 0 Then
@@ -149,6 +150,7 @@ Partial Public Class EmailAutomatico
           Call Rst2.Open(Sql, db)
 
           If Not Rst2.EOF Then
+            EnviaComAnexo = True
             Do Until Rst2.EOF
 
               ' This repeats the completeness rule of the main query. The number of slip PDF rows
@@ -158,8 +160,6 @@ Partial Public Class EmailAutomatico
                 ' And binds tighter than Or. The slip is accepted when it is hybrid and has a QR
                 ' code, or when it is not hybrid.
                 If Rst2("Hibrido") = 1 And ValNull(Rst2("qrcode"), "") <> "" Or Rst2("Hibrido") = 0 Then
-                  EnviaComAnexo = True
-
                   ' ControleOrigem is padded to seven digits, so 123 gives Boleto0000123.pdf. A
                   ' missing slip file clears EnviaComAnexo instead of being sent without it.
                   If System.IO.File.Exists(SmtpDocumentoPath & "\Boleto\Boleto" & Format(Rst2("ControleOrigem"), "0000000") & ".pdf") Then
@@ -342,14 +342,20 @@ Partial Public Class EmailAutomatico
 
               If ValNull(RstHistorico("SempreMeEnviarCopia"), CStr(0)) = 1 Then
                 EmailSempreMeEnviarCopia = Microsoft.VisualBasic.Trim(RstHistorico("Email"))
+              Else
+                EmailSempreMeEnviarCopia = ""
               End If
 
               Smtp = RstHistorico("Servidor")
               If RstHistorico("SSL") = 1 Then
                 SmtpSSL = True
+              Else
+                SmtpSSL = False
               End If
               If RstHistorico("TLS") = 1 Then
                 SmtpTLS = True
+              Else
+                SmtpTLS = False
               End If
               SmtpPorta = RstHistorico("Porta")
               SmtpUser = RstHistorico("Usuario")
@@ -456,9 +462,8 @@ Partial Public Class EmailAutomatico
                   Else
                     Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                     Rst4.Add("EmailEnviado", 2, Recordset.TP.Inteiro_1)
-                    ' On failure, the error text replaces the stored history instead of being
-                    ' prepended, and it is not capped.
-                    Rst4.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & MsgErroEmail, Recordset.TP.Texto_2)
+                    ' On failure, the error text is prepended to the stored history, capped like a send.
+                    Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Erro no envio de e-mail. Erro: " & MsgErroEmail & vbCrLf & Rst1("EmailHistorico"), 4000), Recordset.TP.Texto_2)
                     fCommander.AtribuirDataOperador(Rst4)
                     db.Execute("UPDATE GERAL.DBO.MovimentoNFE " & Rst4.Update(False) & " WHERE MovimentoNFE.Controle = " & Rst1("Controle"))
                     Call fNFE.Imprime("Não foi possível enviar e-mail para [" & SmtpEmailPara & "]." & vbCrLf & MsgErroEmail, Rst1("Controle"), 0, False, True, True, 0)
@@ -466,7 +471,7 @@ Partial Public Class EmailAutomatico
                 Catch ex As Exception
                   Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                   Rst4.Add("EmailEnviado", 2, Recordset.TP.Inteiro_1)
-                  Rst4.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & ex.Message, Recordset.TP.Texto_2)
+                  Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Erro no envio de e-mail. Erro: " & ex.Message & vbCrLf & Rst1("EmailHistorico"), 4000), Recordset.TP.Texto_2)
                   fCommander.AtribuirDataOperador(Rst4)
                   db.Execute("UPDATE GERAL.DBO.MovimentoNFE " & Rst4.Update(False) & " WHERE MovimentoNFE.Controle = " & Rst1("Controle"))
                   Call fNFE.Imprime("Não foi possível enviar e-mail para [" & SmtpEmailPara & "]. Erro: " & ex.Message, Rst1("Controle"), 0, False, True, True, 0)
@@ -488,21 +493,23 @@ Partial Public Class EmailAutomatico
                 If byteEnvioNFE = 2 Then
                   SmtpEmailTransportadora = SmtpCopiaPara
                 End If
+                ' The history is read again, so the customer send's entry stays beneath the carrier's.
+                Call RstEmail.Open("SELECT EmailHistorico FROM MovimentoNFe WHERE Controle = " & Rst1("Controle"), db)
                 Try
                   If EnviarEmailDranolixMailKit(Smtp, SmtpPorta, SmtpUser, SmtpSenha, SmtpEmailDe, SmtpReplyTo, SmtpNomeDe, SmtpAssunto, SmtpHTMLPersonalizado, SmtpEmailTransportadora, ValNull(RstHistorico("CC"), ""), EmailSempreMeEnviarCopia, True, SmtpTLS, SmtpSSL, SmtpAnexo, MsgErroEmail) Then
                     Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                     Rst4.Add("EmailEnviadoTransportadora", 1, Recordset.TP.Inteiro_1)
-                    If Trim(Rst1("EmailHistorico")) = "" Then
+                    If Trim(RstEmail("EmailHistorico")) = "" Then
                       Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Data/Hora Envio: " & FormatDateTime(Now, DateFormat.GeneralDate) & " Email: " & SmtpEmailTransportadora, 4000), Recordset.TP.Texto_2)
                     Else
-                      Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Data/Hora Envio: " & FormatDateTime(Now, DateFormat.GeneralDate) & " Email: " & SmtpEmailTransportadora & vbCrLf & Rst1("EmailHistorico"), 4000), Recordset.TP.Texto_2)
+                      Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Data/Hora Envio: " & FormatDateTime(Now, DateFormat.GeneralDate) & " Email: " & SmtpEmailTransportadora & vbCrLf & RstEmail("EmailHistorico"), 4000), Recordset.TP.Texto_2)
                     End If
                     fCommander.AtribuirDataOperador(Rst4)
                     db.Execute("UPDATE GERAL.DBO.MovimentoNFE " & Rst4.Update(False) & " WHERE MovimentoNFE.Controle = " & Rst1("Controle"))
                   Else
                     Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                     Rst4.Add("EmailEnviadoTransportadora", 2, Recordset.TP.Inteiro_1)
-                    Rst4.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & MsgErroEmail, Recordset.TP.Texto_2)
+                    Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Erro no envio de e-mail. Erro: " & MsgErroEmail & vbCrLf & RstEmail("EmailHistorico"), 4000), Recordset.TP.Texto_2)
                     fCommander.AtribuirDataOperador(Rst4)
                     db.Execute("UPDATE GERAL.DBO.MovimentoNFE " & Rst4.Update(False) & " WHERE MovimentoNFE.Controle = " & Rst1("Controle"))
                     Call fNFE.Imprime("Não foi possível enviar e-mail para [" & SmtpEmailTransportadora & "]." & vbCrLf & MsgErroEmail, Rst1("Controle"), 0, False, True, True, 0)
@@ -510,7 +517,7 @@ Partial Public Class EmailAutomatico
                 Catch ex As Exception
                   Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                   Rst4.Add("EmailEnviadoTransportadora", 2, Recordset.TP.Inteiro_1)
-                  Rst4.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & ex.Message, Recordset.TP.Texto_2)
+                  Rst4.Add("EmailHistorico", Microsoft.VisualBasic.Left("Automático - Erro no envio de e-mail. Erro: " & ex.Message & vbCrLf & RstEmail("EmailHistorico"), 4000), Recordset.TP.Texto_2)
                   fCommander.AtribuirDataOperador(Rst4)
                   db.Execute("UPDATE GERAL.DBO.MovimentoNFE " & Rst4.Update(False) & " WHERE MovimentoNFE.Controle = " & Rst1("Controle"))
                   Call fNFE.Imprime("Não foi possível enviar e-mail para [" & SmtpEmailTransportadora & "]. Erro: " & ex.Message, Rst1("Controle"), 0, False, True, True, 0)

@@ -167,6 +167,8 @@ Partial Public Class EmailAutomatico
                     ' When SempreMeEnviarCopia is 1, the sending account also gets a copy.
                     If fCommander.ValNull(byRS2("SempreMeEnviarCopia"), 0) = 1 Then
                         byEmailCopia = Trim(byRS2("Email"))
+                    Else
+                        byEmailCopia = ""
                     End If
 
                     EmailBoxSMPT = byRS2("Servidor")
@@ -212,7 +214,7 @@ Partial Public Class EmailAutomatico
                             Else
                                 rsEmailContato.Add("", Nothing, Recordset.TP.Decimal_0)
                                 rsEmailContato.Add("EmailEnviado", 2, Recordset.TP.Inteiro_1)
-                                rsEmailContato.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & byRetornoEmail, Recordset.TP.Texto_2)
+                                rsEmailContato.Add("EmailHistorico", Left("Automático - Erro no envio de e-mail. Erro: " & byRetornoEmail & vbCrLf & DranolixHelpers.ValNull(byRSMovimentoMDFe("EmailHistorico"), ""), 4000), Recordset.TP.Texto_2)
                                 fCommander.AtribuirDataOperador(rsEmailContato)
                                 db.Execute("UPDATE GERAL.DBO.MovimentoMDFE " & rsEmailContato.Update(False) & " WHERE MovimentoMDFE.Controle = " & byRSMovimentoMDFe("Controle"))
                                 byMSG = "Não foi possível enviar e-mail para [" & byEmailAutorizado & "]." & vbCrLf & byRetornoEmail
@@ -222,7 +224,7 @@ Partial Public Class EmailAutomatico
                         Catch Ex As Exception
                             rsEmailContato.Add("", Nothing, Recordset.TP.Decimal_0)
                             rsEmailContato.Add("EmailEnviado", 2, Recordset.TP.Inteiro_1)
-                            rsEmailContato.Add("EmailHistorico", "Automático - Erro no envio de e-mail. Erro: " & Ex.Message, Recordset.TP.Texto_2)
+                            rsEmailContato.Add("EmailHistorico", Left("Automático - Erro no envio de e-mail. Erro: " & Ex.Message & vbCrLf & DranolixHelpers.ValNull(byRSMovimentoMDFe("EmailHistorico"), ""), 4000), Recordset.TP.Texto_2)
                             fCommander.AtribuirDataOperador(rsEmailContato)
                             db.Execute("UPDATE GERAL.DBO.MovimentoMDFE " & rsEmailContato.Update(False) & " WHERE MovimentoMDFE.Controle = " & byRSMovimentoMDFe("Controle"))
                             byMSG = "Não foi possível enviar e-mail para [" & byEmailAutorizado & "]. Erro: " & Ex.Message

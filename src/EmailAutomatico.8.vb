@@ -14,6 +14,7 @@ Partial Public Class EmailAutomatico
         If bySql <> "" Then
             DbGenerico.Open(bySql, db, True, 0, 10, 0, "")
             If DbGenerico.EOF = False Then
+                M_Valida = True
                 Do Until DbGenerico.EOF
                     ' And binds tighter than Or, so a row passes when the row count equals
                     ' QtdBoletosTitulo, or when there is exactly one row with Carne = 1.
@@ -22,7 +23,6 @@ Partial Public Class EmailAutomatico
                         ' Hybrid slips (Hibrido = 1) also need a non-empty qrcode; any Hibrido
                         ' value other than 0 or 1 fails the row.
                         If DbGenerico("Hibrido") = 1 And fCommander.ValNull(DbGenerico("qrcode"), "") <> "" Or DbGenerico("Hibrido") = 0 Then
-                            M_Valida = True
                             ' ControleOrigem is zero-padded to seven digits, so 123 gives
                             ' byCaminho\Boleto\Boleto0000123.pdf.
                             If IO.File.Exists(byCaminho & "\Boleto\Boleto" & Format(DbGenerico("ControleOrigem"), "0000000") & ".pdf") = True Then

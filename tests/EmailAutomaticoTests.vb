@@ -207,6 +207,12 @@ Public Class EmailAutomaticoTests
                              "INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (41, 1, 1, 1236)",
                              "INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Pedido) VALUES (42, 1, 1, 77)",
                              "INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (43, 1, 1, 1237)",
+                             "INSERT INTO GERAL..MovimentoNFe (Controle, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave) VALUES (40, 1, 55, 1235, 1, '" & chaves(1) & "')",
+                             "INSERT INTO GERAL..MovimentoNFe (Controle, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave) VALUES (41, 1, 55, 1236, 1, '" & chaves(2) & "')",
+                             "INSERT INTO GERAL..MovimentoNFe (Controle, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave) VALUES (43, 1, 65, 1237, 1, '" & chaves(4) & "')",
+                             "INSERT INTO GERAL..Forcli (Codigo, Nome) VALUES (2, 'João Souza')",
+                             "INSERT INTO GERAL..Email (Forcli, Email, Tipo) VALUES (2, 'joao@cliente.com.br', 'NF-e')",
+                             "INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (44, 2, 2, 1235)",
                              entrega(1, "CTe", "0, NULL, NULL"), entrega(2, "NFe", "0, NULL, 'QUJD'"), entrega(3, "NFeInsu", "2, 3, NULL"), entrega(4, "Pedido", "0, NULL, NULL"), entrega(5, "NFCe", "0, NULL, NULL"),
                              "INSERT INTO GERAL..Arquivo (Origem, Chave, Item, Arquivo) VALUES ('MovimentoComprovanteEntrega', '" & chaves(0) & "', 1, 'foto.png')"}
             db.Execute(comando)
@@ -295,7 +301,7 @@ Public Class EmailAutomaticoTests
             Assert.Equal("<nfeProc>autorizada</nfeProc>", System.Text.Encoding.UTF8.GetString(xml.ToArray()))
         End Using
         Assert.Equal({"1|1"}, Linhas(db, "SELECT EmailEnviado, EmailEnviadoTransportadora FROM GERAL..MovimentoNFe"))
-        Assert.Matches("^Automático - Data/Hora Envio: .+ Email: frete@transportadora.com.br", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe")))
+        Assert.Matches("^Automático - Data/Hora Envio: .+ Email: frete@transportadora.com.br\r\nAutomático - Data/Hora Envio: .+ Email: compras@cliente.com.br,", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe")))
         Assert.Equal(fPasta & "\Repositorio\", New Commander().BuscaEntradaPadrao("XMLRepositorio1", db))
         Assert.Empty(Processar(db))
     End Sub
@@ -312,6 +318,57 @@ Public Class EmailAutomaticoTests
         Conferir(Assert.Single(Processar(db)), "Arquivo XML e PDF, referente a NF-e 52, Série 1", "maria@cliente.com.br")
         Assert.Equal({"51|2", "52|1"}, Linhas(db, "SELECT Controle, EmailEnviado FROM GERAL..MovimentoNFe ORDER BY Controle"))
         Assert.StartsWith("E-mail não encontrado para nota [51]", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe WHERE Controle = 51")))
+    End Sub
+
+    <Fact>
+    Public Sub NFeWaitsForAMissingSlipFileAndOnlyAnAttachedSlipIsAnnounced()
+        Dim db = Preparar(fSmtp.Porta)
+        For Each comando In {"UPDATE GERAL..Forcli SET EmailNFE = 'maria@cliente.com.br'",
+                             "INSERT INTO GERAL..CondicoesPgto (Codigo, ImpBoleto) VALUES (1, 1)",
+                             "INSERT INTO GERAL..TipoContasGeral (Codigo, ImprimeBoleto) VALUES (1, 1)",
+                             "INSERT INTO CRP0001..Titulo (Controle, Titulo, Filial, Forcli, RecPag, ControleNota) VALUES (20, 600, 1, 1, 0, 53)",
+                             "INSERT INTO CRP0001..TituloParcelas (Controle, ControleTitulo, Tipo, Parcela, Data, DataVcto, Valor) VALUES (201, 20, 1, 1, GETDATE(), GETDATE(), 50)",
+                             "INSERT INTO CRP0001..TituloParcelas (Controle, ControleTitulo, Tipo, Parcela, Data, DataVcto, Valor) VALUES (202, 20, 1, 2, GETDATE(), GETDATE(), 50)",
+                             "INSERT INTO DOCE..PDF (ControleOrigem) VALUES (3)",
+                             "INSERT INTO DOCE..PDF (ControleOrigem) VALUES (4)"}
+            db.Execute(comando)
+        Next
+        ' 53 is paid by slips, 54 and 55 are not.
+        For Each nota In {53, 54, 55}
+            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota & ", 1, 1, 55, " & nota & ", 1, '" & Chave("55", nota) & "', GETDATE(), 3, 3, 0, 5)")
+            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota, FormaPgto) VALUES (" & nota & ", 1, 1, " & nota & ", " & If(nota = 53, 1, 0) & ")")
+        Next
+        Boleto(db, 3, 201, 600)
+        Boleto(db, 4, 202, 600)
+        IO.File.Delete(fPasta & "Repositorio/12345678000190/" & Format(Today, "yyyy-MM") & "/Boleto/Boleto0000003.pdf")
+        ' The first slip's file is missing: 53 waits; the others name no slip.
+        Dim enviados = Processar(db)
+        Assert.Equal({"Arquivo XML e PDF, referente a NF-e 54, Série 1", "Arquivo XML e PDF, referente a NF-e 55, Série 1"}, enviados.Select(Function(m) m.Subject).OrderBy(Function(s) s).ToArray())
+        Assert.Equal({"53|5", "54|1", "55|1"}, Linhas(db, "SELECT Controle, EmailEnviado FROM GERAL..MovimentoNFe ORDER BY Controle"))
+    End Sub
+
+    <Fact>
+    Public Sub ACopyToTheSenderGoesOnlyWithItsAccountsMail()
+        Dim db = Preparar(fSmtp.Porta)
+        Manifestos(db)
+        For Each comando In {"UPDATE GERAL..EmailConta SET Email = 'filial1@exemplo.com.br', SempreMeEnviarCopia = 1",
+                             "DELETE FROM GERAL..MovimentoMDFe WHERE Controle = 62",
+                             "INSERT INTO GERAL..EmailConta (Controle, Servidor, Porta, Email, EnviarEmailAutomaticoNFe, Padrao) VALUES (2, '127.0.0.1', " & fSmtp.Porta & ", 'filial2@exemplo.com.br', 1, 1)",
+                             "INSERT INTO CRP0001..Filial (Codigo, Nome, Documento, ControleEmailConta) VALUES (2, 'Loja Dois', '12.345.678/0002-71', 2)",
+                             "UPDATE GERAL..Forcli SET EmailNFE = 'maria@cliente.com.br'",
+                             "INSERT INTO GERAL..ManifestoMDFE (Controle, Filial) VALUES (63, 2)",
+                             "INSERT INTO GERAL..MovimentoMDFe (Controle, ControleOriginal, FilialMDFE, Ambiente, NumeroMDFE, SerieMDFE, Chave, Protocolo, DataMDFE, Status, DAMDFE) VALUES (64, 63, 2, 1, 14, 1, '" & Chave("58", 14) & "', '958260000000014', GETDATE(), 3, 3)",
+                             "INSERT INTO CRP0001..FilialEmailAutorizado (Filial, Modelo, Email) VALUES (2, 'MDFe', 'fiscal@loja2.com.br')"}
+            db.Execute(comando)
+        Next
+        For Each nota In {(56, 2), (57, 1)}
+            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota.Item1 & ", " & nota.Item2 & ", 1, 55, " & nota.Item1 & ", 1, '" & Chave("55", nota.Item1) & "', GETDATE(), 3, 3, 0, 5)")
+            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (" & nota.Item1 & ", " & nota.Item2 & ", 1, " & nota.Item1 & ")")
+        Next
+        ' An NF-e and an MDF-e a branch; only branch 1's account always sends itself a copy.
+        Dim enviados = Processar(db)
+        Assert.Equal(4, enviados.Length)
+        Assert.Equal(2, fSmtp.Destinatarios.Where(Function(d) d = "filial1@exemplo.com.br").Count())
     End Sub
 
     <Fact>
