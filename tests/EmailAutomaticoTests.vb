@@ -127,6 +127,12 @@ Public Class EmailAutomaticoTests
         Next
     End Sub
 
+    ''' <summary>NF-e number byNota (also its Controle) of today, waiting to be mailed, and its movement.</summary>
+    Private Sub NotaFiscal(ByVal db As Connection, ByVal byNota As Integer, ByVal byFilial As Integer, ByVal byForcli As Integer, ByVal byFormaPgto As Integer)
+        db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & byNota & ", " & byFilial & ", 1, 55, " & byNota & ", 1, '" & Chave("55", byNota) & "', GETDATE(), 3, 3, 0, 5)")
+        db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota, FormaPgto) VALUES (" & byNota & ", " & byFilial & ", " & byForcli & ", " & byNota & ", " & byFormaPgto & ")")
+    End Sub
+
     <Fact>
     Public Sub PontosFidelizacaoSendsTodaysEntriesAndMarksThem()
         Dim db = Preparar(fSmtp.Porta, "FidelizacaoEmailDiaAniversário", "Parabéns, {NomeCliente}!")
@@ -311,10 +317,8 @@ Public Class EmailAutomaticoTests
         Dim db = Preparar(fSmtp.Porta)
         db.Execute("UPDATE GERAL..Forcli SET EmailNFE = 'maria@cliente.com.br'")
         db.Execute("INSERT INTO GERAL..Forcli (Codigo, Nome, RazaoSocial, Documento) VALUES (2, 'João Souza', 'João Souza', '987.654.321-00')")
-        For Each nota In {(51, 2), (52, 1)}
-            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota.Item1 & ", 1, 1, 55, " & nota.Item1 & ", 1, '" & Chave("55", nota.Item1) & "', GETDATE(), 3, 3, 0, 5)")
-            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (" & nota.Item1 & ", 1, " & nota.Item2 & ", " & nota.Item1 & ")")
-        Next
+        NotaFiscal(db, 51, 1, 2, 0)
+        NotaFiscal(db, 52, 1, 1, 0)
         Conferir(Assert.Single(Processar(db)), "Arquivo XML e PDF, referente a NF-e 52, Série 1", "maria@cliente.com.br")
         Assert.Equal({"51|2", "52|1"}, Linhas(db, "SELECT Controle, EmailEnviado FROM GERAL..MovimentoNFe ORDER BY Controle"))
         Assert.StartsWith("E-mail não encontrado para nota [51]", CStr(Valor(db, "SELECT EmailHistorico FROM GERAL..MovimentoNFe WHERE Controle = 51")))
@@ -334,10 +338,9 @@ Public Class EmailAutomaticoTests
             db.Execute(comando)
         Next
         ' 53 is paid by slips, 54 and 55 are not.
-        For Each nota In {53, 54, 55}
-            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota & ", 1, 1, 55, " & nota & ", 1, '" & Chave("55", nota) & "', GETDATE(), 3, 3, 0, 5)")
-            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota, FormaPgto) VALUES (" & nota & ", 1, 1, " & nota & ", " & If(nota = 53, 1, 0) & ")")
-        Next
+        NotaFiscal(db, 53, 1, 1, 1)
+        NotaFiscal(db, 54, 1, 1, 0)
+        NotaFiscal(db, 55, 1, 1, 0)
         Boleto(db, 3, 201, 600)
         Boleto(db, 4, 202, 600)
         IO.File.Delete(fPasta & "Repositorio/12345678000190/" & Format(Today, "yyyy-MM") & "/Boleto/Boleto0000003.pdf")
@@ -361,10 +364,8 @@ Public Class EmailAutomaticoTests
                              "INSERT INTO CRP0001..FilialEmailAutorizado (Filial, Modelo, Email) VALUES (2, 'MDFe', 'fiscal@loja2.com.br')"}
             db.Execute(comando)
         Next
-        For Each nota In {(56, 2), (57, 1)}
-            db.Execute("INSERT INTO GERAL..MovimentoNFe (Controle, FilialNFe, Ambiente, ModeloNFE, NotaNFE, SerieNFE, Chave, DataNFE, Status, DANFE, Servico, EmailEnviado) VALUES (" & nota.Item1 & ", " & nota.Item2 & ", 1, 55, " & nota.Item1 & ", 1, '" & Chave("55", nota.Item1) & "', GETDATE(), 3, 3, 0, 5)")
-            db.Execute("INSERT INTO GERAL..Movimento (Controle, Filial, Forcli, Nota) VALUES (" & nota.Item1 & ", " & nota.Item2 & ", 1, " & nota.Item1 & ")")
-        Next
+        NotaFiscal(db, 56, 2, 1, 0)
+        NotaFiscal(db, 57, 1, 1, 0)
         ' An NF-e and an MDF-e a branch; only branch 1's account always sends itself a copy.
         Dim enviados = Processar(db)
         Assert.Equal(4, enviados.Length)
