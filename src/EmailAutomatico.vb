@@ -220,9 +220,9 @@ Partial Public Class EmailAutomatico
                 ' TempoEnvioEmail is a delay in seconds and is placed into the SQL as it is. With
                 ' 300, a record made at 10:00:00 becomes eligible only after 10:05:00.
                 l_Comando = l_Comando & " AND datediff(s,FidelizacaoPontos.Data, getdate()) > " & l_EmailConfig("TempoEnvioEmail")
-                ' Only records dated today are picked up, comparing the yyyy.mm.dd form of both
-                ' dates. A record still pending at midnight is never selected again.
-                l_Comando = l_Comando & " AND convert(nvarchar(10), FidelizacaoPontos.Data, 102) = convert(nvarchar(10), getdate(), 102)"
+                ' Only records that became due today, Data plus that delay, are picked up, comparing
+                ' the yyyy.mm.dd form of both dates; one made shortly before midnight is sent after it.
+                l_Comando = l_Comando & " AND convert(nvarchar(10), dateadd(s, " & l_EmailConfig("TempoEnvioEmail") & ", FidelizacaoPontos.Data), 102) = convert(nvarchar(10), getdate(), 102)"
                 l_PontoForcli.Open(l_Comando, db)
                 While Not l_PontoForcli.EOF = True
                     'DECLARA VARIÁVEL QUE IRA SOLICITAR ASSUNTO E O CORPO DO EMAIL

@@ -95,9 +95,9 @@ Public Class TotalVoiceSMS
             sql &= " AND FidelizacaoPontos.FilialInclusao = " & byCodigoFilial
             ' An entry waits TempoEnvioSMS seconds after its Data before it is sent.
             sql &= " AND DATEDIFF(s, FidelizacaoPontos.Data, getdate()) > " & rstSMS("TempoEnvioSMS")
-            ' Style 102 compares only the date part, so entries not sent by midnight are never
-            ' selected afterwards.
-            sql &= " AND CONVERT(nvarchar(10), FidelizacaoPontos.Data, 102) = CONVERT(nvarchar(10), getdate(), 102)"
+            ' Style 102 compares only the date part, so entries that became due on an earlier day
+            ' are never selected afterwards.
+            sql &= " AND CONVERT(nvarchar(10), DATEADD(s, " & rstSMS("TempoEnvioSMS") & ", FidelizacaoPontos.Data), 102) = CONVERT(nvarchar(10), getdate(), 102)"
             rst.Open(sql, db, True, 0, 10, 0, "")
             Do Until rst.EOF
                 ' With no token, the remaining rows of this branch are skipped after one log line.
