@@ -349,7 +349,7 @@ Partial Public Class EmailAutomatico
 
         Try
             If InStr(byDados, "Enviar: ", vbTextCompare) = 0 Then Exit Sub
-            byDadosSplit = Split(Replace(byDados, "Enviar: ", "", , , vbTextCompare), "-", , vbTextCompare)
+            byDadosSplit = Split(Replace(byDados, "Enviar: ", "", , , vbTextCompare), "-", 2, vbTextCompare)
             bySQL = "SELECT EmailConta.*, Filial.Nome AS FilialNome, ISNULL(Operador.Nome,'(NF-e) Não Responder') AS NomeOperador"
             bySQL = bySQL & " FROM CRP0001..Filial Filial"
             bySQL = bySQL & " INNER JOIN EmailConta ON EmailConta.Controle = Filial.ControleEmailConta"
