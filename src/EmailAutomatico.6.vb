@@ -276,8 +276,7 @@ Partial Public Class EmailAutomatico
           SmtpEmailPara = Rst1("EmailNFe")
           ' Authorized branch addresses are appended. When product groups are configured, they are
           ' appended only if the invoice has an item in one of those groups. The group list goes
-          ' into IN (...) as it stands, and an error while querying leaves the recipients
-          ' unchanged.
+          ' into IN (...) as it stands; when that query fails, they are appended as without groups.
           If fCommander.ValNull(Rst1("EmailAutorizado"), "") <> "" Then
             If fCommander.ValNull(Rst1("GrupoProdutoAutorizado"), "") <> "" Then
               Try
@@ -293,7 +292,7 @@ Partial Public Class EmailAutomatico
                   SmtpEmailPara &= "," & Rst1("EmailAutorizado")
                 End If
               Catch ex As Exception
-
+                SmtpEmailPara &= "," & Rst1("EmailAutorizado")
               End Try
             Else
               SmtpEmailPara &= "," & Rst1("EmailAutorizado")
