@@ -63,15 +63,18 @@ Public Class DranolixMailFramework
         Dim nFramework As String = Get45or451FromRegistry()
 
         If nFramework = "" Then
-            Dim Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP")
+            Using Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP")
 
-            Dim parametros() As String = Key.GetSubKeyNames()
+                Dim parametros() As String = Key.GetSubKeyNames()
 
-            Dim name As String = parametros(parametros.Length - 1)
-            name = name.Remove(0, 1)
-            Dim FrameworkVersion As Double = Convert.ToDouble(name, Globalization.CultureInfo.InvariantCulture)
-            Dim SP As Int32 = Convert.ToInt32(Key.OpenSubKey(parametros(parametros.Length - 1)).GetValue("SP", 0))
-            Return FrameworkVersion.ToString(Globalization.CultureInfo.InvariantCulture) & "." & SP.ToString()
+                Dim name As String = parametros(parametros.Length - 1)
+                name = name.Remove(0, 1)
+                Dim FrameworkVersion As Double = Convert.ToDouble(name, Globalization.CultureInfo.InvariantCulture)
+                Using SPKey = Key.OpenSubKey(parametros(parametros.Length - 1))
+                    Dim SP As Int32 = Convert.ToInt32(SPKey.GetValue("SP", 0))
+                    Return FrameworkVersion.ToString(Globalization.CultureInfo.InvariantCulture) & "." & SP.ToString()
+                End Using
+            End Using
         Else
             Return nFramework
 
@@ -83,7 +86,7 @@ Public Class DranolixMailFramework
         ' An empty machine name opens the local machine's hive. Subkey names must be numeric,
         ' because Convert.ToInt32 throws on any other name. The last subkey that yields a version
         ' wins.
-        Using ndpKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "").OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Client\")
+        Using baseKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, ""), ndpKey As RegistryKey = baseKey.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Client\")
             If ndpKey IsNot Nothing Then
                 Dim k As String
                 For Each k In ndpKey.GetSubKeyNames()
@@ -126,8 +129,8 @@ Public Class DranolixMailFramework
         Dim SMTP_Protocol As System.Net.SecurityProtocolType
         Dim AttachmentsObjs As System.Net.Mail.Attachment
         Dim MailInstance As New System.Net.Mail.MailMessage()
+        Dim SMTP As New System.Net.Mail.SmtpClient(byHostAddress)
         Try
-            Dim SMTP As New System.Net.Mail.SmtpClient(byHostAddress)
             ' Credenciais de usuario e senha
             SMTP.UseDefaultCredentials = False
             SMTP.Credentials = New System.Net.NetworkCredential(byUserName, byUserPass)
@@ -196,8 +199,9 @@ Public Class DranolixMailFramework
         System.Net.ServicePointManager.SecurityProtocol = SMTP_Protocol
         'LIBERA A MEMÓRIA
         If byAttachments_separated_by_pipe_or_newline <> "" AndAlso AttachmentsObjs IsNot Nothing Then AttachmentsObjs.Dispose()
-        ' The message is disposed whether or not sending succeeded.
+        ' The message and the client are disposed whether or not sending succeeded.
         MailInstance.Dispose()
+        SMTP.Dispose()
 
     End Function
 
