@@ -25,7 +25,7 @@ Public Class Commander
 
     ''' <summary>
     ''' The value when it holds one; the default for Nothing, DBNull or "". A default of "**"
-    ''' gives 0: the rule of the ValNull that EmailAutomatico.6 calls bare.
+    ''' gives 0: the rule of the ValNull that EmailAutomatico.NFe.vb calls bare.
     ''' </summary>
     Public Function ValNull(ByVal byValor As Object, ByVal byPadrao As Object) As Object
         Return DranolixHelpers.ValNull(byValor, byPadrao)
