@@ -151,8 +151,6 @@ Partial Public Class EmailAutomatico
         fIndexeFimCliente = InStr(fEmailAutomaticoTextoAvisoVcto, "[FIM_TITULO]", CompareMethod.Text)
 
         If fIndexeInicioCliente > 0 And fIndexeFimCliente > 0 Then
-            fIndexeInicioCliente = fIndexeInicioCliente
-            fIndexeFimCliente = fIndexeFimCliente
             ' The skip of 17 assumes the 15-character [INICIO_TITULO] marker is followed
             ' directly by a CR LF pair; without that line break the first two characters of
             ' the block are lost. With the marker at position 10, the block starts at 27 and

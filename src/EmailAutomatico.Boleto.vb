@@ -11,7 +11,6 @@ Partial Public Class EmailAutomatico
         If (InStr(fFiliaisSelecionadas, ";" & byCodigoFilial & ";", CompareMethod.Text) <> 0) AndAlso fEmailBoletoProcesso = 1 Then
             Dim RsMovtoBanco As New Recordset
             Dim RsInsert As New Recordset
-            Dim Comando As New Recordset
             Dim byMsg As String
             Dim byRetorno As String
             Dim byMsgErro As String = ""

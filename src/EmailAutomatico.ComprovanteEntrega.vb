@@ -16,7 +16,7 @@ Partial Public Class EmailAutomatico
             Dim rsTextoEmailCE As New Recordset
             Dim rsArquivoTeste As New Recordset
             Dim vTextoHTML As String = ""
-            Dim lhsEnviouEmail As String = ""
+            Dim vEnviouEmail As String = ""
             Dim vErro As String = ""
             Dim vSql = "SELECT MCE.Guid, ConhecimentoE.Controle As Controle, ConhecimentoE.Numero AS NumeroRegistro, Forcli.Nome, MCE.NomeRecebedor, MCE.DocRecebedor, MCE.DataHoraEntrega, MCE.ChaveEvento, MCE.Origem, "
             ' Picks a single address per customer. An address of type 'NF-e' is preferred, then
@@ -292,10 +292,10 @@ Partial Public Class EmailAutomatico
                     ' different subject. The EmailEnviado row still stores the customer address,
                     ' and the record counts as sent, so a test run uses up pending records.
                     If fEmailCEEmTeste = 0 Then
-                        lhsEnviouEmail = DranolixMailFramework.EnviarEmailDranolixMailKit(byServidor, byPorta, byUsuario, bySenha, byEmail, byEmailExibicao, byNomeExibicao, _
+                        vEnviouEmail = DranolixMailFramework.EnviarEmailDranolixMailKit(byServidor, byPorta, byUsuario, bySenha, byEmail, byEmailExibicao, byNomeExibicao, _
                                                                          "Comprovante de Entrega", vTextoHTML, rsConhecimentos("EmailEnvio"), "", "", True, byTLS, bySSL, "", vErro)
                     Else
-                        lhsEnviouEmail = DranolixMailFramework.EnviarEmailDranolixMailKit(byServidor, byPorta, byUsuario, bySenha, byEmail, byEmailExibicao, byNomeExibicao, _
+                        vEnviouEmail = DranolixMailFramework.EnviarEmailDranolixMailKit(byServidor, byPorta, byUsuario, bySenha, byEmail, byEmailExibicao, byNomeExibicao, _
                                                                          "Comprovante de Entrega - Teste", vTextoHTML, byEmail, "", "", True, byTLS, bySSL, "", vErro)
                     End If
                     rsEnviado.Add("", Nothing, Recordset.TP.Decimal_0)
@@ -309,7 +309,7 @@ Partial Public Class EmailAutomatico
                     ' The sender returns a string, which is converted to Boolean here. On success
                     ' the Erro column is stored empty, and on failure it stores the message left
                     ' in vErro.
-                    If lhsEnviouEmail Then
+                    If vEnviouEmail Then
                         rsEnviado.Add("Erro", "", Recordset.TP.Texto_2)
                     Else
                         rsEnviado.Add("Erro", vErro, Recordset.TP.Texto_2)

@@ -18,37 +18,25 @@ Partial Public Class EmailAutomatico
         Dim byEmailDE As String = Nothing
         Dim byEmailRespostaPara As String = Nothing
         Dim byDeNome As String = Nothing
-        Dim byEmailPara As String = Nothing
         Dim byEmailCopia As String = Nothing
         Dim byAssunto As String = Nothing
         Dim byMensagem As String = Nothing
         Dim byMSG As String = Nothing
         Dim byCaminhoArquivos As String = Nothing
-        Dim byErro As String = Nothing
         Dim byEmailEnvio As String = Nothing
         Dim byEmailAutorizado As String = Nothing
-        Dim sqlM As New Recordset
         Dim byAmbiente As Byte = Nothing
         Dim byControleEmailConta As Long = Nothing
-        Dim byOperador As String = Nothing
-        Dim byEmailCliente As String = Nothing
-        Dim byNomeCliente As String = Nothing
-        Dim byNomeOperador As String = Nothing
         Dim byRSMovimentoMDFe As New Recordset
         Dim rsEmailConta As New Recordset
         Dim rsEmailContato As New Recordset
         Dim byRSPDVTerminal As New Recordset
         Dim rsClienteEmailContato As New Recordset
-        Dim byRSBr As New Recordset
-        Dim byRSClienteEmail As New Recordset
 
-        Dim byCaminhoArquivoLogo As String = ""
+        Dim byCaminhoAnexos As String = ""
         Dim byAnexar As String = ""
         Dim bySQL As String = ""
         Dim byRetornoEmail As String = ""
-        Dim byEmailFilialAutorizado As String = ""
-
-        Dim byRS2 As New Recordset
 
         ' The test send runs only when a PDVTerminal row with pda = 1 exists, and it runs before
         ' the batch.
@@ -108,7 +96,7 @@ Partial Public Class EmailAutomatico
             ' must end with a separator.
             byCaminhoArquivos = fRepositorio & fCommander.SoNumeros(byRSMovimentoMDFe("FilialDocumento"), "") & "\" & Format(byRSMovimentoMDFe("DataMDFE"), "yyyy-MM")
 
-            byCaminhoArquivoLogo = ""
+            byCaminhoAnexos = ""
             byAnexar = "1"
 
             byEmailAutorizado = byRSMovimentoMDFe("EmailAutorizado")
@@ -128,8 +116,8 @@ Partial Public Class EmailAutomatico
                 Or Not System.IO.File.Exists(byCaminhoArquivos & strCaminhoAnexar & byRSMovimentoMDFe("Chave") & ".xml") _
                 Then Call fNFE.SalvarNFE(byCaminhoArquivos & strCaminhoAnexar, byRSMovimentoMDFe("Controle"), False)
                 ' The attachment list is CRLF-separated and starts with a line break.
-                byCaminhoArquivoLogo &= vbCrLf & byCaminhoArquivos & strCaminhoAnexar & byRSMovimentoMDFe("Chave") & ".xml"
-                byCaminhoArquivoLogo &= vbCrLf & byCaminhoArquivos & strCaminhoAnexar & byRSMovimentoMDFe("Chave") & ".pdf"
+                byCaminhoAnexos &= vbCrLf & byCaminhoArquivos & strCaminhoAnexar & byRSMovimentoMDFe("Chave") & ".xml"
+                byCaminhoAnexos &= vbCrLf & byCaminhoArquivos & strCaminhoAnexar & byRSMovimentoMDFe("Chave") & ".pdf"
             End If
 
             byAmbiente = byRSMovimentoMDFe("Ambiente")
@@ -154,33 +142,33 @@ Partial Public Class EmailAutomatico
                     ' one row matches.
                     bySQL &= " ORDER BY Padrao DESC"
 
-                    byRS2.Open(bySQL, db, True, 0, 10, 0, "")
+                    rsEmailConta.Open(bySQL, db, True, 0, 10, 0, "")
 
                     ' Exit Sub ends the whole run, not just this row. Remaining rows keep
                     ' EmailEnviado = 0 and are retried on a later run while still in the window.
-                    If byRS2.EOF Then
+                    If rsEmailConta.EOF Then
                         byMSG = "Conta de e-mail não encontrada para operador. Controle: " & byControleEmailConta
                         fNFE.Imprime(byMSG, 0, 0, True, False, False, 0)
                         Exit Sub
                     End If
 
                     ' When SempreMeEnviarCopia is 1, the sending account also gets a copy.
-                    If fCommander.ValNull(byRS2("SempreMeEnviarCopia"), 0) = 1 Then
-                        byEmailCopia = Trim(byRS2("Email"))
+                    If fCommander.ValNull(rsEmailConta("SempreMeEnviarCopia"), 0) = 1 Then
+                        byEmailCopia = Trim(rsEmailConta("Email"))
                     Else
                         byEmailCopia = ""
                     End If
 
-                    EmailBoxSMPT = byRS2("Servidor")
-                    SSL = (byRS2("SSL") = 1)
-                    TLS = (byRS2("TLS") = 1)
-                    Porta = byRS2("Porta")
-                    byUsuario = byRS2("Usuario")
-                    bySenha = byRS2("Senha")
-                    byEmailDE = byRS2("Email")
-                    byEmailRespostaPara = byRS2("Email")
+                    EmailBoxSMPT = rsEmailConta("Servidor")
+                    SSL = (rsEmailConta("SSL") = 1)
+                    TLS = (rsEmailConta("TLS") = 1)
+                    Porta = rsEmailConta("Porta")
+                    byUsuario = rsEmailConta("Usuario")
+                    bySenha = rsEmailConta("Senha")
+                    byEmailDE = rsEmailConta("Email")
+                    byEmailRespostaPara = rsEmailConta("Email")
                     byDeNome = byRSMovimentoMDFe("FilialNome")
-                    byEmailEnvio = byRS2("Email")
+                    byEmailEnvio = rsEmailConta("Email")
                     byAssunto = "MDF-e " & byRSMovimentoMDFe("FilialNome")
 
                     ' When Ambiente is 2, the mail goes to the sending account's own address
@@ -197,7 +185,7 @@ Partial Public Class EmailAutomatico
                             byEmailAutorizado = Replace(byEmailAutorizado, vbCr, "", , , vbTextCompare)
                             byEmailAutorizado = Replace(byEmailAutorizado, "vbLf", "", , , vbTextCompare)
                             byEmailAutorizado = Replace(byEmailAutorizado, vbLf, "", , , vbTextCompare)
-                            If DranolixMailFramework.EnviarEmailDranolixMailKit(EmailBoxSMPT, Porta, byUsuario, bySenha, byEmailDE, byEmailRespostaPara, byDeNome, byAssunto, byMensagem, byEmailAutorizado, fCommander.ValNull(byRS2("CC"), ""), byEmailCopia, True, TLS, SSL, byCaminhoArquivoLogo, byRetornoEmail) Then
+                            If DranolixMailFramework.EnviarEmailDranolixMailKit(EmailBoxSMPT, Porta, byUsuario, bySenha, byEmailDE, byEmailRespostaPara, byDeNome, byAssunto, byMensagem, byEmailAutorizado, fCommander.ValNull(rsEmailConta("CC"), ""), byEmailCopia, True, TLS, SSL, byCaminhoAnexos, byRetornoEmail) Then
 
                                 rsEmailContato.Add("", Nothing, Recordset.TP.Decimal_0)
                                 rsEmailContato.Add("EmailEnviado", 1, Recordset.TP.Inteiro_1)
@@ -260,78 +248,78 @@ Partial Public Class EmailAutomatico
 
     'Método referente a elaboração do padrão de envio de e-mail, substituindo a mensagem padrão do sistema.
     Public Function MensagemPadrao(byNFSeLayout As Integer, byAmbiente As Integer) As String
-        Dim bySQL As String = ""
+        Dim byHTML As String = ""
 
-        bySQL = "<!DOCTYPE html PUBLIC '-//W3C//DTD XHTML 1.0 Transitional//EN' 'http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd'>"
-        bySQL = bySQL & "<html Then xmlns='http://www.w3.org/1999/xhtml'>"
-        bySQL = bySQL & "<head>"
-        bySQL = bySQL & "<meta http-equiv='Content-Type' content='text/html; charset=utf-8' />"
-        bySQL = bySQL & "<title>Nfe</title>"
-        bySQL = bySQL & "</head>"
-        bySQL = bySQL & "<body>"
-        bySQL = bySQL & "<table width='98%' border='1' cellspacing='0' cellpadding='5' align='center' bordercolor='#000000' bordercolordark='#000000' bordercolorlight='#000000'>"
-        bySQL = bySQL & "  <tr>"
-        bySQL = bySQL & "<td><strong>"
-        bySQL = bySQL & "<p align='center' style=""font-size:120%"">Segue em anexo o arquivo XML{DocumentosAEnviar} referente a Nota Fiscal Eletrônica</p></strong></td>"
-        bySQL = bySQL & "  </tr>"
-        bySQL = bySQL & "  <tr>"
-        bySQL = bySQL & "    <td height='220'><p><strong>Prezado Cliente,</strong></p>"
-        bySQL = bySQL & "      <p><strong>Esta mensagem refere-se a Nota Fiscal Eletrônica.</strong></p>"
-        bySQL = bySQL & "    <p style=""font-family:'Courier New', Courier, monospace;font-size:90%""><strong>"
-        bySQL = bySQL & "    Empresa emissora da NF-e.....: &nbsp;{emissorRazaoSocial}"
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    CNPJ/CPF da Empresa Emissora.: &nbsp;{emissorDocumento}"
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    </strong></p>"
-        bySQL = bySQL & "    <p style=""font-family:'Courier New', Courier, monospace;font-size:90%""><strong>"
-        bySQL = bySQL & "    Empresa destacada na NF-e....: &nbsp;{destinatarioRazaoSocial}"
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    CNPJ/CPF da Empresa destacada: &nbsp;{destinatarioDocumento}"
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    Número da NF-e...............: &nbsp;{nfeNumero} &nbsp;&nbsp;Série: &nbsp; {nfeSerie}"
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    Chave de Identificação.......: &nbsp;{nfeChaveIdentificacao}"
+        byHTML = "<!DOCTYPE html PUBLIC '-//W3C//DTD XHTML 1.0 Transitional//EN' 'http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd'>"
+        byHTML = byHTML & "<html Then xmlns='http://www.w3.org/1999/xhtml'>"
+        byHTML = byHTML & "<head>"
+        byHTML = byHTML & "<meta http-equiv='Content-Type' content='text/html; charset=utf-8' />"
+        byHTML = byHTML & "<title>Nfe</title>"
+        byHTML = byHTML & "</head>"
+        byHTML = byHTML & "<body>"
+        byHTML = byHTML & "<table width='98%' border='1' cellspacing='0' cellpadding='5' align='center' bordercolor='#000000' bordercolordark='#000000' bordercolorlight='#000000'>"
+        byHTML = byHTML & "  <tr>"
+        byHTML = byHTML & "<td><strong>"
+        byHTML = byHTML & "<p align='center' style=""font-size:120%"">Segue em anexo o arquivo XML{DocumentosAEnviar} referente a Nota Fiscal Eletrônica</p></strong></td>"
+        byHTML = byHTML & "  </tr>"
+        byHTML = byHTML & "  <tr>"
+        byHTML = byHTML & "    <td height='220'><p><strong>Prezado Cliente,</strong></p>"
+        byHTML = byHTML & "      <p><strong>Esta mensagem refere-se a Nota Fiscal Eletrônica.</strong></p>"
+        byHTML = byHTML & "    <p style=""font-family:'Courier New', Courier, monospace;font-size:90%""><strong>"
+        byHTML = byHTML & "    Empresa emissora da NF-e.....: &nbsp;{emissorRazaoSocial}"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    CNPJ/CPF da Empresa Emissora.: &nbsp;{emissorDocumento}"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    </strong></p>"
+        byHTML = byHTML & "    <p style=""font-family:'Courier New', Courier, monospace;font-size:90%""><strong>"
+        byHTML = byHTML & "    Empresa destacada na NF-e....: &nbsp;{destinatarioRazaoSocial}"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    CNPJ/CPF da Empresa destacada: &nbsp;{destinatarioDocumento}"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    Número da NF-e...............: &nbsp;{nfeNumero} &nbsp;&nbsp;Série: &nbsp; {nfeSerie}"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    Chave de Identificação.......: &nbsp;{nfeChaveIdentificacao}"
         ' Layout 8 has no protocol line and links to the NFS-e portal instead of the NF-e portal.
         If byNFSeLayout <> 8 Then
-            bySQL = bySQL & "    <br />"
-            bySQL = bySQL & "    Protocolo....................: &nbsp;{nfeProtocolo}"
+            byHTML = byHTML & "    <br />"
+            byHTML = byHTML & "    Protocolo....................: &nbsp;{nfeProtocolo}"
         End If
-        bySQL = bySQL & "    </strong></p>"
-        bySQL = bySQL & "    </td>"
-        bySQL = bySQL & "  </tr>"
-        bySQL = bySQL & "  <tr>"
+        byHTML = byHTML & "    </strong></p>"
+        byHTML = byHTML & "    </td>"
+        byHTML = byHTML & "  </tr>"
+        byHTML = byHTML & "  <tr>"
         If byNFSeLayout = 8 Then
-            Dim byPortaSegDomain As String
+            Dim byLinkConsulta As String
             ' Ambiente 1 selects the production portal link. Any other value selects the
             ' restricted one.
             If byAmbiente = 1 Then
-                byPortaSegDomain = "https://www.nfse.gov.br/ConsultaPublica/?tpc=1&chave={nfeChaveIdentificacao}"
+                byLinkConsulta = "https://www.nfse.gov.br/ConsultaPublica/?tpc=1&chave={nfeChaveIdentificacao}"
             Else
-                byPortaSegDomain = "https://www.producaorestrita.nfse.gov.br/ConsultaPublica/?tpc=1&chave={nfeChaveIdentificacao}"
+                byLinkConsulta = "https://www.producaorestrita.nfse.gov.br/ConsultaPublica/?tpc=1&chave={nfeChaveIdentificacao}"
             End If
-            bySQL = bySQL & "    <td align='center'><strong>Consulte no <a href='" & byPortaSegDomain & "'>Portal Nacional da NFS-e</a></strong>"
+            byHTML = byHTML & "    <td align='center'><strong>Consulte no <a href='" & byLinkConsulta & "'>Portal Nacional da NFS-e</a></strong>"
         Else
-            bySQL = bySQL & "    <td align='center'><strong>Consulte no <a href='http://www.nfe.fazenda.gov.br/portal/consultaRecaptcha.aspx?tipoConsulta=completa&tipoConteudo=XbSeqxE8pl8='>Portal Nacional da NF-e</a> ou pela página da SEFAZ autorizadora. </strong>"
+            byHTML = byHTML & "    <td align='center'><strong>Consulte no <a href='http://www.nfe.fazenda.gov.br/portal/consultaRecaptcha.aspx?tipoConsulta=completa&tipoConteudo=XbSeqxE8pl8='>Portal Nacional da NF-e</a> ou pela página da SEFAZ autorizadora. </strong>"
         End If
-        bySQL = bySQL & "    <br />"
-        bySQL = bySQL & "    </td>"
-        bySQL = bySQL & "  </tr>"
-        bySQL = bySQL & "</table>"
-        bySQL = bySQL & "<table width='98%' border='0' cellspacing='0' cellpadding='5' align='center' bordercolor='#000000' bordercolordark='#000000' bordercolorlight='#000000' style=""font:'Courier New', Courier, monospace;font-size:80%"">"
-        bySQL = bySQL & "  <tr>"
-        bySQL = bySQL & "    <td>"
-        bySQL = bySQL & "   <p align='left'><i>"
-        bySQL = bySQL & "      Sistema desenvolvido por Dranolix Softwares Corporativos."
-        bySQL = bySQL & "        <br />"
-        bySQL = bySQL & "        Fone:(51)5550-0102 - <a href='www.dranolix.example'> www.dranolix.example</a>"
-        bySQL = bySQL & "     </i></p>"
-        bySQL = bySQL & "    </td>"
-        bySQL = bySQL & "  </tr>"
-        bySQL = bySQL & " </table>"
-        bySQL = bySQL & "</body>"
-        bySQL = bySQL & "</html>"
+        byHTML = byHTML & "    <br />"
+        byHTML = byHTML & "    </td>"
+        byHTML = byHTML & "  </tr>"
+        byHTML = byHTML & "</table>"
+        byHTML = byHTML & "<table width='98%' border='0' cellspacing='0' cellpadding='5' align='center' bordercolor='#000000' bordercolordark='#000000' bordercolorlight='#000000' style=""font:'Courier New', Courier, monospace;font-size:80%"">"
+        byHTML = byHTML & "  <tr>"
+        byHTML = byHTML & "    <td>"
+        byHTML = byHTML & "   <p align='left'><i>"
+        byHTML = byHTML & "      Sistema desenvolvido por Dranolix Softwares Corporativos."
+        byHTML = byHTML & "        <br />"
+        byHTML = byHTML & "        Fone:(51)5550-0102 - <a href='www.dranolix.example'> www.dranolix.example</a>"
+        byHTML = byHTML & "     </i></p>"
+        byHTML = byHTML & "    </td>"
+        byHTML = byHTML & "  </tr>"
+        byHTML = byHTML & " </table>"
+        byHTML = byHTML & "</body>"
+        byHTML = byHTML & "</html>"
 
-        Return bySQL
+        Return byHTML
     End Function
 
     ''' <summary>
@@ -426,8 +414,6 @@ Partial Public Class EmailAutomatico
     ''' missing folder, is swallowed and the message is lost.
     ''' </summary>
     Private Sub Imprime(ByRef byMSG As String)
-        Dim byErro As New Recordset
-        Dim fNFE As New Recordset
         Dim byFile As Integer = FreeFile()
         Try
             ' Closing the number first makes sure it is not held open before FileOpen.

@@ -21,7 +21,7 @@ Partial Public Class EmailAutomatico
     Dim SmtpAnexo As String = ""
     Dim SmtpDocumentoPath As String = ""
     Dim EnviaComAnexo As Boolean = True
-    Dim Rst1 As New Recordset, Rst2 As New Recordset, Rst3 As New Recordset, Rst4 As New Recordset, RstEmail As New Recordset, RstHistorico As New Recordset
+    Dim Rst1 As New Recordset, Rst2 As New Recordset, Rst3 As New Recordset, Rst4 As New Recordset, RstEmail As New Recordset, RstEmailConta As New Recordset
     Dim byteEnvioNFE As Byte
     Dim LongControleEmailConta As Long
     Dim Sql As String
@@ -331,38 +331,38 @@ Partial Public Class EmailAutomatico
               ' If several rows match, only the first one, with the highest Padrao, is used.
               Sql &= " ORDER BY Padrao DESC"
 
-              Call RstHistorico.Open(Sql, db)
+              Call RstEmailConta.Open(Sql, db)
 
               ' Exit Sub ends the whole method. The invoices remaining in Rst1 are not processed.
-              If RstHistorico.EOF Then
+              If RstEmailConta.EOF Then
                 Call fNFE.Imprime("Conta de e-mail não encontrada para operador. Controle: " & LongControleEmailConta, 0, 0, True, False, False, 0)
                 Exit Sub
               End If
 
-              If ValNull(RstHistorico("SempreMeEnviarCopia"), CStr(0)) = 1 Then
-                EmailSempreMeEnviarCopia = Microsoft.VisualBasic.Trim(RstHistorico("Email"))
+              If ValNull(RstEmailConta("SempreMeEnviarCopia"), "0") = 1 Then
+                EmailSempreMeEnviarCopia = Microsoft.VisualBasic.Trim(RstEmailConta("Email"))
               Else
                 EmailSempreMeEnviarCopia = ""
               End If
 
-              Smtp = RstHistorico("Servidor")
-              If RstHistorico("SSL") = 1 Then
+              Smtp = RstEmailConta("Servidor")
+              If RstEmailConta("SSL") = 1 Then
                 SmtpSSL = True
               Else
                 SmtpSSL = False
               End If
-              If RstHistorico("TLS") = 1 Then
+              If RstEmailConta("TLS") = 1 Then
                 SmtpTLS = True
               Else
                 SmtpTLS = False
               End If
-              SmtpPorta = RstHistorico("Porta")
-              SmtpUser = RstHistorico("Usuario")
-              SmtpSenha = RstHistorico("Senha")
-              SmtpEmailDe = RstHistorico("Email")
-              SmtpReplyTo = RstHistorico("Email")
+              SmtpPorta = RstEmailConta("Porta")
+              SmtpUser = RstEmailConta("Usuario")
+              SmtpSenha = RstEmailConta("Senha")
+              SmtpEmailDe = RstEmailConta("Email")
+              SmtpReplyTo = RstEmailConta("Email")
               SmtpNomeDe = Rst1("FilialNome")
-              SmtpCopiaPara = RstHistorico("Email")
+              SmtpCopiaPara = RstEmailConta("Email")
               If ValNull(Rst1("AssuntoEmail"), "") = "" Then
                 SmtpAssunto = AssuntoPadrao()
                 ' The number uses the current culture's group separator, e.g. 1234567 becomes
@@ -381,7 +381,7 @@ Partial Public Class EmailAutomatico
                 SmtpAssunto = Replace(SmtpAssunto, "{nfeChaveIdentificacao}", Rst1("Chave"))
                 SmtpAssunto = Replace(SmtpAssunto, "{nfeProtocolo}", Rst1("Protocolo"))
                 ' When the setting is missing, "0" is inserted.
-                SmtpAssunto = Replace(SmtpAssunto, "{observacao}", fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFeImpressaoObservacoesEmail", db), CStr(0)))
+                SmtpAssunto = Replace(SmtpAssunto, "{observacao}", fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFeImpressaoObservacoesEmail", db), "0"))
                 SmtpAssunto = Replace(SmtpAssunto, "{NomeEnderecoCobranca}", ValNull(Rst1("NomeEnderecoCobranca"), ""))
               End If
 
@@ -395,7 +395,7 @@ Partial Public Class EmailAutomatico
               SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{nfeSerie}", Rst1("Serie"))
               SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{nfeChaveIdentificacao}", Rst1("Chave"))
               SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{nfeProtocolo}", Rst1("Protocolo"))
-              SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{observacao}", fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFeImpressaoObservacoesEmail", db), CStr(0)))
+              SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{observacao}", fCommander.ValNull(fCommander.BuscaEntradaPadrao("NFeImpressaoObservacoesEmail", db), "0"))
               SmtpHTMLPersonalizado = Replace(SmtpHTMLPersonalizado, "{NomeEnderecoCobranca}", ValNull(Rst1("NomeEnderecoCobranca"), ""))
 
               ' The subject and body wording switches to NFS-e or NFC-e. Any ModeloNFE other than
@@ -411,7 +411,7 @@ Partial Public Class EmailAutomatico
               ' The wording mentions the slip when the slip recordset's current row has a nonzero
               ' ControleOrigem.
               If Not Rst2.EOF Then
-                If ValNull(Rst2("ControleOrigem"), CStr(0)) <> 0 Then
+                If ValNull(Rst2("ControleOrigem"), "0") <> 0 Then
                   SmtpAssunto = Replace(SmtpAssunto, " e PDF", ", PDF e Boleto")
                   SmtpHTMLPersonalizado = SmtpHTMLPersonalizado.Replace("{DocumentosAEnviar}", ", PDF e Boleto")
                 End If
@@ -446,7 +446,7 @@ Partial Public Class EmailAutomatico
                   SmtpEmailPara = Replace(SmtpEmailPara, "vbLf", "")
                   SmtpEmailPara = Replace(SmtpEmailPara, vbLf, "")
 
-                  If EnviarEmailDranolixMailKit(Smtp, SmtpPorta, SmtpUser, SmtpSenha, SmtpEmailDe, SmtpReplyTo, SmtpNomeDe, SmtpAssunto, SmtpHTMLPersonalizado, SmtpEmailPara, ValNull(RstHistorico("CC"), ""), EmailSempreMeEnviarCopia, True, SmtpTLS, SmtpSSL, SmtpAnexo, MsgErroEmail) Then
+                  If EnviarEmailDranolixMailKit(Smtp, SmtpPorta, SmtpUser, SmtpSenha, SmtpEmailDe, SmtpReplyTo, SmtpNomeDe, SmtpAssunto, SmtpHTMLPersonalizado, SmtpEmailPara, ValNull(RstEmailConta("CC"), ""), EmailSempreMeEnviarCopia, True, SmtpTLS, SmtpSSL, SmtpAnexo, MsgErroEmail) Then
                     Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                     Rst4.Add("EmailEnviado", 1, Recordset.TP.Inteiro_1)
                     If Trim(Rst1("EmailHistorico")) = "" Then
@@ -495,7 +495,7 @@ Partial Public Class EmailAutomatico
                 ' The history is read again, so the customer send's entry stays beneath the carrier's.
                 Call RstEmail.Open("SELECT EmailHistorico FROM MovimentoNFe WHERE Controle = " & Rst1("Controle"), db)
                 Try
-                  If EnviarEmailDranolixMailKit(Smtp, SmtpPorta, SmtpUser, SmtpSenha, SmtpEmailDe, SmtpReplyTo, SmtpNomeDe, SmtpAssunto, SmtpHTMLPersonalizado, SmtpEmailTransportadora, ValNull(RstHistorico("CC"), ""), EmailSempreMeEnviarCopia, True, SmtpTLS, SmtpSSL, SmtpAnexo, MsgErroEmail) Then
+                  If EnviarEmailDranolixMailKit(Smtp, SmtpPorta, SmtpUser, SmtpSenha, SmtpEmailDe, SmtpReplyTo, SmtpNomeDe, SmtpAssunto, SmtpHTMLPersonalizado, SmtpEmailTransportadora, ValNull(RstEmailConta("CC"), ""), EmailSempreMeEnviarCopia, True, SmtpTLS, SmtpSSL, SmtpAnexo, MsgErroEmail) Then
                     Rst4.Add("", Nothing, Recordset.TP.Decimal_0)
                     Rst4.Add("EmailEnviadoTransportadora", 1, Recordset.TP.Inteiro_1)
                     If Trim(RstEmail("EmailHistorico")) = "" Then

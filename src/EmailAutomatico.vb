@@ -146,12 +146,12 @@ Partial Public Class EmailAutomatico
                 ' Only a stored 1 turns SSL on and any other value turns it off. TLS follows the
                 ' same rule.
                 If l_IniciaProcesso("SSL") = 1 Then
-                    l_SSL = 1
+                    l_SSL = True
                 Else
                     l_SSL = False
                 End If
                 If l_IniciaProcesso("TLS") = 1 Then
-                    l_TLS = 1
+                    l_TLS = True
                 Else
                     l_TLS = False
                 End If
