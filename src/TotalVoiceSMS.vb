@@ -42,7 +42,7 @@ Public Class TotalVoiceSMS
 
         ' This sets the process-wide protocol and replaces the previous value rather than adding
         ' to it, so every later WebClient call in this process uses only this protocol.
-        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         ' Guards against a second run starting while one is active. Only Processa clears the flag
         ' when a step throws, so a direct call that fails leaves later calls doing nothing.
@@ -66,9 +66,8 @@ Public Class TotalVoiceSMS
         End If
     End Sub
     Public Sub EnviaSMSPontosFidelizacao(byCodigoFilial As Integer, byNomeFilial As String, byToken As String)
-        Dim rstAux As New Recordset
         Dim rstSMS As New Recordset
-        Dim rstErroGrid As New Recordset
+        Dim rstPontoAtualiza As New Recordset
         Dim sql As String
         Dim byMensagemErro As String = ""
 
@@ -130,8 +129,8 @@ Public Class TotalVoiceSMS
                     bySMS = Replace(bySMS, "{NomeCliente}", nomeCompleto(0), , , CompareMethod.Text)
                     ' Separators follow the current culture. In an English culture, 1234.5 becomes
                     ' "1,234.5" and 1234 becomes "1,234".
-                    bySMS = Replace(bySMS, "{PONTOS}", Format(fCommander.ValNull(rst("Pontos"), CStr(0)), "###,###,##0.##"), , , CompareMethod.Text)
-                    bySMS = Replace(bySMS, "{SALDO}", Format(fCommander.ValNull(rst("Saldo"), CStr(0)), "###,###,##0.##"), , , CompareMethod.Text)
+                    bySMS = Replace(bySMS, "{PONTOS}", Format(fCommander.ValNull(rst("Pontos"), "0"), "###,###,##0.##"), , , CompareMethod.Text)
+                    bySMS = Replace(bySMS, "{SALDO}", Format(fCommander.ValNull(rst("Saldo"), "0"), "###,###,##0.##"), , , CompareMethod.Text)
                     ' Uppercasing runs after substitution, so names and the branch name are sent
                     ' in capitals too.
                     bySMS = bySMS.ToUpper()
@@ -140,27 +139,27 @@ Public Class TotalVoiceSMS
                         '-------------
                         'ATUALIZA PONTOS DE FIDELIZAÇÃO PARA SMS ENVIADO
                         '-------------
-                        rstErroGrid.Add("", Nothing, Recordset.TP.Decimal_0)
+                        rstPontoAtualiza.Add("", Nothing, Recordset.TP.Decimal_0)
                         ' The new status line goes above the older history. Left keeps the first
                         ' 4000 characters, so the oldest text is cut off first.
                         If Trim(CStr(rst("DadosEnvio"))) = "" Then
-                            rstErroGrid.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Sucesso | Fone: " & rst("Fone"), 4000), Recordset.TP.Texto_2)
+                            rstPontoAtualiza.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Sucesso | Fone: " & rst("Fone"), 4000), Recordset.TP.Texto_2)
                         Else
-                            rstErroGrid.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Sucesso | Fone: " & rst("Fone") & Chr(13) & Chr(10) & rst("DadosEnvio"), 4000), Recordset.TP.Texto_2)
+                            rstPontoAtualiza.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Sucesso | Fone: " & rst("Fone") & vbCrLf & rst("DadosEnvio"), 4000), Recordset.TP.Texto_2)
                         End If
-                        rstErroGrid.Add("SMSEnviado", 1, Recordset.TP.Inteiro_1)
-                        fCommander.AtribuirDataOperador(rstErroGrid)
-                        db.Execute("UPDATE DIVERSOS..FidelizacaoPontos " & rstErroGrid.Update(False) & "WHERE Controle = " & rst("Controle"))
+                        rstPontoAtualiza.Add("SMSEnviado", 1, Recordset.TP.Inteiro_1)
+                        fCommander.AtribuirDataOperador(rstPontoAtualiza)
+                        db.Execute("UPDATE DIVERSOS..FidelizacaoPontos " & rstPontoAtualiza.Update(False) & "WHERE Controle = " & rst("Controle"))
                     Else
                         'NÃO FOI POSSÍVEL ENVIAR SMS
-                        rstErroGrid.Add("", Nothing, Recordset.TP.Decimal_0)
+                        rstPontoAtualiza.Add("", Nothing, Recordset.TP.Decimal_0)
                         If Trim(CStr(rst("DadosEnvio"))) = "" Then
-                            rstErroGrid.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Erro (" & byMensagemErro & ") | Fone: " & rst("Fone"), 4000), Recordset.TP.Texto_2)
+                            rstPontoAtualiza.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Erro (" & byMensagemErro & ") | Fone: " & rst("Fone"), 4000), Recordset.TP.Texto_2)
                         Else
-                            rstErroGrid.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Erro (" & byMensagemErro & ") | Fone: " & rst("Fone") & Chr(13) & Chr(10) & rst("DadosEnvio"), 4000), Recordset.TP.Texto_2)
+                            rstPontoAtualiza.Add("DadosEnvio", Left("Data/Hora Envio SMS: " & FormatDateTime(Now, DateFormat.GeneralDate) & " | Status: Erro (" & byMensagemErro & ") | Fone: " & rst("Fone") & vbCrLf & rst("DadosEnvio"), 4000), Recordset.TP.Texto_2)
                         End If
-                        rstErroGrid.Add("SMSEnviado", 2, Recordset.TP.Inteiro_1)
-                        db.Execute("UPDATE DIVERSOS..FidelizacaoPontos " & rstErroGrid.Update(False) & "WHERE Controle = " & rst("Controle"))
+                        rstPontoAtualiza.Add("SMSEnviado", 2, Recordset.TP.Inteiro_1)
+                        db.Execute("UPDATE DIVERSOS..FidelizacaoPontos " & rstPontoAtualiza.Update(False) & "WHERE Controle = " & rst("Controle"))
                     End If
                 Else
                     fCommander.GravarLog("Não foi possivel enviar SMS Automático (Token não informado).", False, "", "")
@@ -200,8 +199,6 @@ Public Class TotalVoiceSMS
         Return False
     End Function
     Public Sub Imprime(ByRef byMSG As String)
-        Dim rst As New Recordset
-        Dim rst2 As New Recordset
         Dim Numfile As Integer
 
         Numfile = FreeFile()
@@ -217,9 +214,9 @@ Public Class TotalVoiceSMS
         End Try
     End Sub
     Public Shared Function JsonSerializer(Of T)(obj As T) As String
-        Dim deserializer As New DataContractJsonSerializer(GetType(T))
+        Dim serializer As New DataContractJsonSerializer(GetType(T))
         Dim ms As New MemoryStream()
-        deserializer.WriteObject(ms, obj)
+        serializer.WriteObject(ms, obj)
         Dim jsonString = Encoding.UTF8.GetString(ms.ToArray())
         ms.Close()
         ' Only dates with a "+" offset are rewritten, and the offset itself is ignored.
