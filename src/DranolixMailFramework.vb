@@ -179,7 +179,7 @@ Public Class DranolixMailFramework
                 If Right(byCC, 1) = "," Then byCC = Left(byCC, Len(byCC) - 1)
             End If
             byBcc = Replace(Trim(byBcc), ";", ",")
-            If Len(Len(byBcc)) > 0 Then
+            If Len(byBcc) > 0 Then
                 If Right(byBcc, 1) = "," Then byBcc = Left(byBcc, Len(byBcc) - 1)
             End If
 

@@ -234,13 +234,13 @@ Public Class Recordset
 
     Public Function GetBytes(ByVal text As String) As Byte()
         Dim ret() As Byte
-        ret = System.Text.ASCIIEncoding.Default.GetBytes(text)
+        ret = System.Text.Encoding.Default.GetBytes(text)
         Return ret
     End Function
 
     Public Function GetString(ByVal bytes() As Byte) As String
         Dim ret As String
-        ret = System.Text.ASCIIEncoding.Default.GetString(bytes)
+        ret = System.Text.Encoding.Default.GetString(bytes)
         Return ret
     End Function
 
